@@ -260,7 +260,7 @@ Partial Public Class CuttingStudioWindow
         AddHandler designCanvas.MouseLeftButtonUp, AddressOf CanvasMouseUp
         ' The cut-area boundary depends on the canvas size, so it is recomputed whenever the size
         ' changes.
-        AddHandler designCanvas.SizeChanged, Sub(sender, e) UpdateCutAreaBoundary()
+        AddHandler designCanvas.SizeChanged, Sub(sender, e) RefreshCutAreaBoundaryIfActive()
 
         designCanvas.Children.Add(selectionRect)
         EnsureCutAreaBoundaryVisual()

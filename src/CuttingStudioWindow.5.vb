@@ -64,11 +64,11 @@ Partial Public Class CuttingStudioWindow
         Dim endRotation = mirrored.ToDictionary(Function(x) x, Function(x) GetCurrentRotation(x))
         PushDirectAction("Mirror",
                           Sub() mirrored.ForEach(Sub(x)
-                                                      SetCanvasPosition(x, startLayout(x))
+                                                      SetSafeCanvasLeftTop(x, startLayout(x).X, startLayout(x).Y)
                                                       SetItemTransformState(x, startRotation(x), startMirror(x))
                                                   End Sub),
                           Sub() mirrored.ForEach(Sub(x)
-                                                      SetCanvasPosition(x, endLayout(x))
+                                                      SetSafeCanvasLeftTop(x, endLayout(x).X, endLayout(x).Y)
                                                       SetItemTransformState(x, endRotation(x), endMirror(x))
                                                   End Sub))
         UpdatePrimarySelection()
@@ -180,12 +180,12 @@ Partial Public Class CuttingStudioWindow
         PushDirectAction("Align " & mode,
                           Sub()
                               For Each x In items
-                                  SetCanvasPosition(x, startLayout(x))
+                                  SetSafeCanvasLeftTop(x, startLayout(x).X, startLayout(x).Y)
                               Next
                           End Sub,
                           Sub()
                               For Each x In items
-                                  SetCanvasPosition(x, endLayout(x))
+                                  SetSafeCanvasLeftTop(x, endLayout(x).X, endLayout(x).Y)
                               Next
                           End Sub)
         ShowStatus(String.Format("{0} object(s) aligned {1} | Ctrl+Z to undo", items.Count, mode.ToUpperInvariant()))

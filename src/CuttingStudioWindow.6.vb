@@ -375,7 +375,7 @@ Partial Public Class CuttingStudioWindow
     Private Sub EnsureTextResizeVisuals()
         If Not designCanvas.Children.Contains(textResizeBorder) Then
             designCanvas.Children.Add(textResizeBorder)
-            Panel.SetZIndex(textResizeBorder, 7000)
+            Controls.Panel.SetZIndex(textResizeBorder, 7000)
         End If
 
         ' Handles are created only once. Later calls only re-add any that are no longer children
@@ -406,7 +406,7 @@ Partial Public Class CuttingStudioWindow
             designCanvas.Children.Add(handle)
             ' The handles sit at 7100, above the border at 7000, so they stay clickable where they
             ' overlap it.
-            Panel.SetZIndex(handle, 7100)
+            Controls.Panel.SetZIndex(handle, 7100)
         Next
     End Sub
 

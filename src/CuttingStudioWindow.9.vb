@@ -142,6 +142,16 @@ Friend NotInheritable Class GraphtecUsbDirect
         End Try
     End Function
 
+    ''' <summary>
+    ''' Sends through SendCutJob and throws with its Message when the send did not succeed. Force
+    ''' and speed of 0 leave the cutter's panel settings in charge; BuildPayload sends neither.
+    ''' </summary>
+    Public Shared Function CutHpgl(pathsMm As IReadOnlyList(Of List(Of Point)), force As Integer, speed As Integer) As SendResult
+        Dim result = SendCutJob(pathsMm)
+        If Not result.Success Then Throw New InvalidOperationException(result.Message)
+        Return result
+    End Function
+
     Private Shared Function BuildPayload(pathsMm As IReadOnlyList(Of List(Of Point))) As Byte()
         ' The initial capacity is about 18 bytes per point, with a floor of 4096. For example,
         ' 1,000 points reserve 18,000 bytes.

@@ -162,6 +162,18 @@ Partial Public Class CuttingStudioWindow
     ''' At zoom 1, the 300 mm Cameo width is drawn 150 px wide.
     ''' </summary>
     Private Const PixelsPerMm As Double = 0.5
+    ''' <summary>
+    ''' Cut jobs start at the machine origin, so the Cameo job sends offsetMm 0.
+    ''' </summary>
+    Private Const CutOriginXmm As Double = 0.0
+    Private Const CutOriginYmm As Double = 0.0
+    Private Const CutMmPerPixel As Double = 0.5
+    ''' <summary>
+    ''' 0 means "panel setting": force and speed stay whatever is set on the Graphtec panel, and
+    ''' nothing is sent for them.
+    ''' </summary>
+    Private Const GraphtecDefaultForce As Integer = 0
+    Private Const GraphtecDefaultSpeed As Integer = 0
     Private currentViewZoom As Double = 1.0
     ''' <summary>
     ''' Starts at 1.0 to match currentViewZoom; the two must change together.

@@ -194,6 +194,15 @@ Partial Public Class CuttingStudioWindow
         Return If(Double.IsNaN(value), 0, value)
     End Function
 
+    ''' <summary>
+    ''' A NaN or infinite value is set as 0, the value SafeCanvasLeft and SafeCanvasTop read for an
+    ''' unpositioned element.
+    ''' </summary>
+    Private Shared Sub SetSafeCanvasLeftTop(fe As FrameworkElement, left As Double, top As Double)
+        Canvas.SetLeft(fe, If(Double.IsFinite(left), left, 0))
+        Canvas.SetTop(fe, If(Double.IsFinite(top), top, 0))
+    End Sub
+
     Private Function CaptureHistoryState() As List(Of String)
         Dim state As New List(Of String)()
         ' Selection styling is removed before serializing so snapshots never contain it. Iterating

@@ -537,7 +537,7 @@ Public Class ImageResizeWindow
     Private Shared Function CompressFile(filePath As String, targetBytes As Long) As CompressResult
         Using original As SixLabors.ImageSharp.Image = SixLabors.ImageSharp.Image.Load(filePath)
             ' AutoOrient must run before the width and height are read and before encoding.
-            ' EncodeWebp sets SkipMetadata, so any orientation tag is dropped from the output, and
+            ' EncodeWebp clears the EXIF and XMP profiles, so any orientation tag is dropped from the output, and
             ' pixels that were not rotated here would show sideways. It also means a rotated
             ' portrait yields swapped dimensions, for example 4000x3000 stored becomes 3000x4000.
             original.Mutate(Sub(x) x.AutoOrient())
@@ -684,9 +684,11 @@ Public Class ImageResizeWindow
                 .Quality = quality,
                 .Method = WebpEncodingMethod.Level6,
                 .FileFormat = WebpFileFormatType.Lossy,
-                .UseAlphaCompression = True,
-                .SkipMetadata = True
+                .UseAlphaCompression = True
             }
+            ' Clearing the EXIF and XMP profiles keeps metadata out of the encoded file.
+            source.Metadata.ExifProfile = Nothing
+            source.Metadata.XmpProfile = Nothing
             source.Save(ms, encoder)
             Return ms.ToArray()
         End Using

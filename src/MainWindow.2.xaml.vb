@@ -119,6 +119,38 @@ Partial Public Class MainWindow
         AddHandler Loaded, AddressOf MainWindow_Loaded
     End Sub
 
+    ''' <summary>
+    ''' Start-up once the window is up: the window stays out of sight until sign-in is done, then
+    ''' ShowMainApplication brings it back and the sidebar advertisement loads.
+    ''' </summary>
+    Private Async Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs)
+        Opacity = 0
+        Visibility = Visibility.Hidden
+        ShowInTaskbar = False
+
+        ' False means the window is closing, for example a disabled build or a refused update.
+        If Not Await CheckForUpdatesAsync() Then Return
+
+        Dim savedEmail = LoadSavedLoginEmail()
+        If Not String.IsNullOrWhiteSpace(savedEmail) Then
+            Dim session = Await TrySavedSessionCheckAsync(savedEmail)
+            If session.Success Then
+                isAuthenticated = True
+            ElseIf session.Deleted Then
+                ClearSavedLoginEmail()
+                savedEmail = String.Empty
+            End If
+        End If
+
+        If Not isAuthenticated AndAlso Not ShowEmailLoginDialog(savedEmail) Then
+            Close()
+            Return
+        End If
+
+        ShowMainApplication()
+        Await LoadRemoteAdvertisementAsync()
+    End Sub
+
     Private Sub ShowMainApplication()
         ' Resets opacity, visibility and taskbar presence so the window shows whatever state it
         ' was in before.

@@ -119,7 +119,7 @@ Partial Public Class MainWindow
 
         For Each placement In plan.Placements
             ' Placements with no matching part are skipped in the preview.
-            Dim part = currentSvg.Parts.FirstOrDefault(Function(p) p.Index = placement.PartIndex)
+            Dim part = currentSvg.Parts.FirstOrDefault(Function(p) p.Index = placement.SourceIndex)
             If part Is Nothing Then Continue For
 
             Dim previewPath = CreatePreviewPath(part, placement.Angle, px)
@@ -455,7 +455,7 @@ Partial Public Class MainWindow
             If includeOptional OrElse Not String.Equals(placement.Area, "optional", StringComparison.OrdinalIgnoreCase) Then
                 ' First throws if a placement refers to no part. The exception reaches the "Export
                 ' failed" message in ExportSvg, whereas the preview silently skips such parts.
-                Dim part = currentSvg.Parts.First(Function(p) p.Index = placement.PartIndex)
+                Dim part = currentSvg.Parts.First(Function(p) p.Index = placement.SourceIndex)
                 ' Copia dell'elemento vettoriale originale.
                 ' Applichiamo scala, rotazione e traslazione completa della part.
                 Dim geomElement As New XElement(part.Element)

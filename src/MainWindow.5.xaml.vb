@@ -37,9 +37,9 @@ Partial Public Class MainWindow
             If Not includeOptional AndAlso String.Equals(pl.Area, "optional", StringComparison.OrdinalIgnoreCase) Then
                 Continue For
             End If
-            ' Parts are matched by first case-insensitive PartId. Placements without a matching
-            ' part or geometry are skipped.
-            Dim part = currentSvg.Parts.FirstOrDefault(Function(p) String.Equals(p.PartId, pl.PartId, StringComparison.OrdinalIgnoreCase))
+            ' Parts are matched by their index, which the worker returns as sourceIndex. Placements
+            ' without a matching part or geometry are skipped.
+            Dim part = currentSvg.Parts.FirstOrDefault(Function(p) p.Index = pl.SourceIndex)
             If part Is Nothing OrElse part.Geometry Is Nothing Then
                 Continue For
             End If

@@ -65,6 +65,20 @@ Partial Public Class MainWindow
         End Try
     End Function
 
+    ''' <summary>
+    ''' Called from the LOGIN click handler. The backend call runs on a worker thread, so waiting
+    ''' for it cannot deadlock the UI thread. A failure is shown over the dialog.
+    ''' </summary>
+    Private Function TryRecordLogin(dialog As Window, email As String) As Boolean
+        Dim result = Task.Run(Function() TryBackendLoginAsync(email)).GetAwaiter().GetResult()
+        If result.Success Then
+            SaveLoginEmail(email)
+            Return True
+        End If
+        MessageBox.Show(dialog, result.Message, "SyveLin Login", MessageBoxButton.OK, MessageBoxImage.Warning)
+        Return False
+    End Function
+
     Private Async Function TryBackendLoginAsync(email As String) As Task(Of LoginResult)
         Try
             Using http As New HttpClient()

@@ -89,7 +89,7 @@ Partial Public Class MainWindow
         Dim logoPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyveLin_Header.png")
         If File.Exists(logoPath) Then
             Dim logo As New Image() With {
-                .Source = New Windows.Media.Imaging.BitmapImage(New Uri(logoPath, UriKind.Absolute)),
+                .Source = New System.Windows.Media.Imaging.BitmapImage(New Uri(logoPath, UriKind.Absolute)),
                 .Width = 184,
                 .Height = 100,
                 .Stretch = Stretch.Uniform,

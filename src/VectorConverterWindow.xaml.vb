@@ -277,7 +277,7 @@ Public Class VectorConverterWindow
 
         ' A missing PATH variable becomes an empty string, which gives no extra candidates; blank
         ' entries are skipped.
-        For Each dir In If(Environment.GetEnvironmentVariable("PATH"), "").Split(";"c, StringSplitOptions.None)
+        For Each dir As String In If(Environment.GetEnvironmentVariable("PATH"), "").Split(";"c, StringSplitOptions.None)
             If Not String.IsNullOrWhiteSpace(dir) Then candidates.Add(IO.Path.Combine(dir.Trim(), "inkscape.exe"))
         Next
 

@@ -30,7 +30,17 @@ Partial Public Class MainWindow
     Private ReadOnly moduleHost As New ContentControl()
     Private activeModule As String = "SVG Nesting"
     Private ReadOnly moduleViews As New Dictionary(Of String, UIElement)(StringComparer.OrdinalIgnoreCase)
-    Private Const BackendBaseUrl As String = "https://backend.example"
+    ''' <summary>
+    ''' SYVELIN_BACKEND_URL points the backend and the ad service at another address, such as the
+    ''' stand-in in stubs/Backend; without it each keeps its own.
+    ''' </summary>
+    Private Shared ReadOnly BackendBaseUrl As String = BackendSetting("https://backend.example")
+    Private Shared ReadOnly AdServiceBaseUrl As String = BackendSetting("https://service.example")
+
+    Private Shared Function BackendSetting(defaultUrl As String) As String
+        Dim setting = Environment.GetEnvironmentVariable("SYVELIN_BACKEND_URL")
+        Return If(String.IsNullOrWhiteSpace(setting), defaultUrl, setting.Trim().TrimEnd("/"c))
+    End Function
     ''' <summary>
     ''' Per-user file under LocalApplicationData; the folder is created on first save.
     ''' </summary>

@@ -173,7 +173,7 @@ Partial Public Class MainWindow
             Using client As New HttpClient()
                 client.Timeout = TimeSpan.FromSeconds(10)
 
-                Dim json As String = Await client.GetStringAsync("https://service.example/api/ad")
+                Dim json As String = Await client.GetStringAsync(AdServiceBaseUrl & "/api/ad")
 
                 Using doc As JsonDocument = JsonDocument.Parse(json)
                     Dim root = doc.RootElement

@@ -20,7 +20,7 @@ Partial Public Class MainWindow
                 Dim json = JsonSerializer.Serialize(payload)
 
                 Using content As New StringContent(json, Encoding.UTF8, "application/json")
-                    Dim response = Await http.PostAsync("https://backend.example/api/session-check", content)
+                    Dim response = Await http.PostAsync(BackendBaseUrl & "/api/session-check", content)
 
                     Dim body = Await response.Content.ReadAsStringAsync()
 
@@ -93,7 +93,7 @@ Partial Public Class MainWindow
                 Dim json = JsonSerializer.Serialize(payload)
 
                 Using content As New StringContent(json, Encoding.UTF8, "application/json")
-                    Dim response = Await http.PostAsync("https://backend.example/api/login", content)
+                    Dim response = Await http.PostAsync(BackendBaseUrl & "/api/login", content)
                     Dim body = Await response.Content.ReadAsStringAsync()
 
                     If response.IsSuccessStatusCode Then
@@ -144,7 +144,7 @@ Partial Public Class MainWindow
             Using http As New HttpClient()
                 http.Timeout = TimeSpan.FromSeconds(10)
 
-                Dim jsonText = Await http.GetStringAsync("https://backend.example/api/version")
+                Dim jsonText = Await http.GetStringAsync(BackendBaseUrl & "/api/version")
 
                 Using doc = JsonDocument.Parse(jsonText)
                     Dim root = doc.RootElement

@@ -107,17 +107,15 @@ Partial Public Class CuttingStudioWindow
             Dim addItemsList = newItems.ToList()
             PushDirectAction("Add Other SVG",
                 Sub()
+                    ' Undo removes the parts from the canvas, items and the layer rows. Redo adds
+                    ' them back in the same order.
                     For Each fe In addItemsList
-                        items.Add(fe)
-                        designCanvas.Children.Add(fe)
+                        RemoveExistingItem(fe)
                     Next
                 End Sub,
                 Sub()
-                    ' Undo removes the parts from both the canvas and items. Redo adds them back
-                    ' in the same order.
                     For Each fe In addItemsList
-                        designCanvas.Children.Remove(fe)
-                        items.Remove(fe)
+                        ReAddExistingItem(fe)
                     Next
                 End Sub)
             UpdateRulers()

@@ -171,8 +171,7 @@ Partial Public Class CuttingStudioWindow
         End If
         widthBox.Text = FormatDisplayValue(MmToDisplay(Math.Max(0, logicalWidth)))
         heightBox.Text = FormatDisplayValue(MmToDisplay(Math.Max(0, logicalHeight)))
-        Dim rotation = TryCast(selectedItem.RenderTransform, RotateTransform)
-        rotationBox.Text = If(rotation Is Nothing, "0.0", rotation.Angle.ToString("0.0", CultureInfo.InvariantCulture))
+        rotationBox.Text = GetCurrentRotation(selectedItem).ToString("0.0", CultureInfo.InvariantCulture)
     End Sub
 
     Private Sub ClearProperties()

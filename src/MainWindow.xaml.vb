@@ -249,28 +249,28 @@ Partial Public Class CuttingStudioWindow
                                          (Math.Abs(beforeLeft - afterLeft) > 0.0001 OrElse Math.Abs(beforeTop - afterTop) > 0.0001 OrElse Math.Abs(beforeWidth - afterWidth) > 0.0001 OrElse Math.Abs(beforeHeight - afterHeight) > 0.0001))
         If scaleChanged Then
             If targetTextBlock IsNot Nothing Then
-                ' The first delegate reapplies the end state and the second restores the start
-                ' state. Each sets position and scale together.
+                ' The first delegate (undo) restores the start state and the second (redo)
+                ' reapplies the end state. Each sets position and scale together.
                 PushDirectAction("Resize Text",
-                    Sub()
-                        SetSafeCanvasLeftTop(target, afterLeft, afterTop)
-                        SetTextScale(targetTextBlock, afterScaleX, afterScaleY)
-                    End Sub,
                     Sub()
                         SetSafeCanvasLeftTop(target, beforeLeft, beforeTop)
                         SetTextScale(targetTextBlock, beforeScaleX, beforeScaleY)
+                    End Sub,
+                    Sub()
+                        SetSafeCanvasLeftTop(target, afterLeft, afterTop)
+                        SetTextScale(targetTextBlock, afterScaleX, afterScaleY)
                     End Sub)
             Else
                 PushDirectAction("Resize Shape",
                     Sub()
-                        SetSafeCanvasLeftTop(target, afterLeft, afterTop)
-                        target.Width = afterWidth
-                        target.Height = afterHeight
-                    End Sub,
-                    Sub()
                         SetSafeCanvasLeftTop(target, beforeLeft, beforeTop)
                         target.Width = beforeWidth
                         target.Height = beforeHeight
+                    End Sub,
+                    Sub()
+                        SetSafeCanvasLeftTop(target, afterLeft, afterTop)
+                        target.Width = afterWidth
+                        target.Height = afterHeight
                     End Sub)
             End If
         End If
@@ -330,24 +330,23 @@ Partial Public Class CuttingStudioWindow
 
         PushDirectAction("Delete",
             Sub()
-                For Each deletedItem In deletedItems
-                    RemoveExistingItem(deletedItem)
-                Next
-                ClearSelection()
-            End Sub,
-            Sub()
-                ' Undo re-adds the items in ascending original index, so they keep their relative
-                ' order. They are appended after the remaining items and all come back selected.
+                ' Undo re-adds the items in ascending original index, so each goes back to its
+                ' place in items and the layer rows. They all come back selected.
                 Dim restoreOrder = deletedItems.OrderBy(Function(item) If(deletedIndexMap.ContainsKey(item), deletedIndexMap(item), Integer.MaxValue)).ToList()
                 For Each restoredItem In restoreOrder
-                    items.Add(restoredItem)
-                    designCanvas.Children.Add(restoredItem)
+                    ReAddExistingItem(restoredItem, deletedIndexMap(restoredItem))
                 Next
                 ClearSelection()
                 For Each restoredItem In restoreOrder
                     AddToSelection(restoredItem)
                 Next
                 UpdatePrimarySelection()
+            End Sub,
+            Sub()
+                For Each deletedItem In deletedItems
+                    RemoveExistingItem(deletedItem)
+                Next
+                ClearSelection()
             End Sub)
 
         ShowStatus($"{deletedItems.Count} object(s) deleted | Ctrl+Z to restore")
@@ -436,23 +435,22 @@ Partial Public Class CuttingStudioWindow
         Dim clones As List(Of FrameworkElement) = createdItems.ToList()
         PushDirectAction("Duplicate",
             Sub()
-                ' Redo appends the clones again at the end of items and the canvas and reselects
-                ' them. Undo removes them and clears the selection.
                 For Each cloneItem In clones
-                    items.Add(cloneItem)
-                    designCanvas.Children.Add(cloneItem)
+                    RemoveExistingItem(cloneItem)
+                Next
+                ClearSelection()
+            End Sub,
+            Sub()
+                ' Undo removes the clones and clears the selection. Redo appends them again at the
+                ' end of items, the layer rows and the canvas and reselects them.
+                For Each cloneItem In clones
+                    ReAddExistingItem(cloneItem)
                 Next
                 ClearSelection()
                 For Each cloneItem In clones
                     AddToSelection(cloneItem)
                 Next
                 UpdatePrimarySelection()
-            End Sub,
-            Sub()
-                For Each cloneItem In clones
-                    RemoveExistingItem(cloneItem)
-                Next
-                ClearSelection()
             End Sub)
 
         ShowStatus($"{createdItems.Count} duplicate object(s) created directly beside original | Ctrl+Z to undo")

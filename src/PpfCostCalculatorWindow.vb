@@ -84,8 +84,6 @@ Public Class PpfCostCalculatorWindow
         Background = bg
         Foreground = white
         Content = BuildUi()
-        ' PreviewKeyDown sees Delete before focused children can consume it.
-        AddHandler PreviewKeyDown, AddressOf PpfCostCalculatorWindow_PreviewKeyDown
         ' Both calls need the controls BuildUi created. The canvas has no size yet, so the first
         ' frame is drawn later from the canvas Loaded handler.
         UpdateModeVisuals()
@@ -94,6 +92,10 @@ Public Class PpfCostCalculatorWindow
 
     Private Function BuildUi() As UIElement
         Dim root As New Grid With {.Margin = New Thickness(20)}
+        ' The main window hosts only this view, never the window, so the Delete key is handled
+        ' here. PreviewKeyDown sees Delete before focused children can consume it, and
+        ' handledEventsToo keeps it running when a child has already marked the key as handled.
+        root.AddHandler(Keyboard.PreviewKeyDownEvent, New KeyEventHandler(AddressOf PpfCostCalculatorWindow_PreviewKeyDown), True)
         root.RowDefinitions.Add(New RowDefinition With {.Height = GridLength.Auto})
         root.RowDefinitions.Add(New RowDefinition With {.Height = New GridLength(1, GridUnitType.Star)})
         root.RowDefinitions.Add(New RowDefinition With {.Height = GridLength.Auto})

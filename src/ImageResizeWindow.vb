@@ -537,8 +537,8 @@ Public Class ImageResizeWindow
     Private Shared Function CompressFile(filePath As String, targetBytes As Long) As CompressResult
         Using original As SixLabors.ImageSharp.Image = SixLabors.ImageSharp.Image.Load(filePath)
             ' AutoOrient must run before the width and height are read and before encoding.
-            ' EncodeWebp clears the EXIF and XMP profiles, so any orientation tag is dropped from the output, and
-            ' pixels that were not rotated here would show sideways. It also means a rotated
+            ' EncodeWebp clears the EXIF and XMP profiles, so any orientation tag is dropped from
+            ' the output, and pixels that were not rotated here would show sideways. It also means a rotated
             ' portrait yields swapped dimensions, for example 4000x3000 stored becomes 3000x4000.
             original.Mutate(Sub(x) x.AutoOrient())
 

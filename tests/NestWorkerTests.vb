@@ -19,7 +19,7 @@ Public Class NestWorkerTests
     Private Shared ReadOnly SizesMm As New Dictionary(Of Integer, (Double, Double)) From {
         {1, (60, 20)}, {2, (30, 30)}, {3, (40, 25)}, {4, (10, 45)}, {5, (300, 250)}, {6, (50, 50)}}
 
-    Private Shared Function RunWorker(indices As String, width As String) As (ExitCode As Integer, StdOut As String)
+    Private Shared Function RunWorker(indices As String, width As String, Optional maxLength As String = "1000") As (ExitCode As Integer, StdOut As String)
         Dim root = New DirectoryInfo(AppContext.BaseDirectory)
         Dim configuration = root.Parent.Name
         While Not File.Exists(Path.Combine(root.FullName, "SyveLin.slnx"))
@@ -27,7 +27,7 @@ Public Class NestWorkerTests
         End While
         Dim worker = Path.Combine(root.FullName, "src", "bin", configuration, "net10.0-windows", "NestEngine", "ar_nest_worker.dll")
         Dim psi As New ProcessStartInfo("dotnet") With {.RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        For Each arg In {worker, "--stdin-svg", "--indices", indices, "--width", width, "--max-length", "1000", "--gap", "3", "--angles", "90,0,270,180", "--cell", "5"}
+        For Each arg In {worker, "--stdin-svg", "--indices", indices, "--width", width, "--max-length", maxLength, "--gap", "3", "--angles", "90,0,270,180", "--cell", "5"}
             psi.ArgumentList.Add(arg)
         Next
         Using p = Process.Start(psi)
@@ -63,6 +63,14 @@ Public Class NestWorkerTests
                             b.YMm >= a.YMm + a.Item4 + 3 - 0.001 OrElse a.YMm >= b.YMm + b.Item4 + 3 - 0.001)
             Next
         Next
+    End Sub
+
+    <Fact>
+    Public Sub AutoNestSendsAPartPastMaxLengthToTheOptionalStrip()
+        Dim plan = NestPlan.Parse(RunWorker("2,6", "100", "40").StdOut.Trim().Split(vbLf).Last())
+        Assert.Equal("cut", plan.Placements.Single(Function(p) p.SourceIndex = 2).Area)
+        Assert.Equal("optional", plan.Placements.Single(Function(p) p.SourceIndex = 6).Area)
+        Assert.Equal(1, plan.OptionalCount)
     End Sub
 
     <Theory>

@@ -50,13 +50,14 @@ Public Class NestWorkerTests
         Assert.Equal(5, optionalPart.SourceIndex)
         Assert.True(optionalPart.YMm < 0 AndAlso optionalPart.YMm >= -plan.OptionalHeightMm)
 
-        Dim boxes = plan.Placements.Where(Function(p) p.Area = "cut").Select(Function(p)
-                                                                              Dim size = SizesMm(p.SourceIndex)
-                                                                              Dim turned = p.Angle Mod 180 <> 0
-                                                                              Return (p.XMm, p.YMm, If(turned, size.Item2, size.Item1), If(turned, size.Item1, size.Item2))
-                                                                          End Function).ToList()
+        ' The used length holds every placement, the optional strip's too, as the all parts export needs.
+        Dim boxes = plan.Placements.Select(Function(p)
+                                               Dim size = SizesMm(p.SourceIndex)
+                                               Dim turned = p.Angle Mod 180 <> 0
+                                               Return (p.XMm, p.YMm, If(turned, size.Item2, size.Item1), If(turned, size.Item1, size.Item2), p.Area)
+                                           End Function).ToList()
         For Each a In boxes
-            Assert.InRange(a.YMm, 0.0, 100.0 - a.Item4)
+            If a.Area = "cut" Then Assert.InRange(a.YMm, 0.0, 100.0 - a.Item4)
             Assert.True(a.XMm + a.Item3 <= plan.UsedLengthMm + 0.001)
             For Each b In boxes.Where(Function(o) Not o.Equals(a))
                 Assert.True(b.XMm >= a.XMm + a.Item3 + 3 - 0.001 OrElse a.XMm >= b.XMm + b.Item3 + 3 - 0.001 OrElse

@@ -59,8 +59,10 @@ Module Program
 
             Dim placements = Nest(parts, angles, width, maxLength, gap, cell)
             Dim cut = placements.Where(Function(p) p.Area = "cut").ToList()
-            Dim usedLength = If(cut.Count = 0, 0.0, cut.Max(Function(p) p.X + p.W))
-            Dim optionalHeight = PlaceOptional(placements.Where(Function(p) p.Area = "optional").ToList(), usedLength, gap)
+            Dim cutLength = If(cut.Count = 0, 0.0, cut.Max(Function(p) p.X + p.W))
+            Dim optionalHeight = PlaceOptional(placements.Where(Function(p) p.Area = "optional").ToList(), cutLength, gap)
+            ' The used length is the whole drawing's, so it holds the optional strip's rows too.
+            Dim usedLength = If(placements.Count = 0, 0.0, placements.Max(Function(p) p.X + p.W))
 
             Console.WriteLine(JsonSerializer.Serialize(New With {
                 .widthMm = width,
@@ -164,11 +166,11 @@ Module Program
 
     ''' <summary>
     ''' Lays the optional parts in rows above the roll, at negative y, each row no longer than the
-    ''' used length (or the longest part), and returns the strip's height.
+    ''' cut parts' length (or the longest part), and returns the strip's height.
     ''' </summary>
-    Private Function PlaceOptional(parts As List(Of Placement), usedLength As Double, gap As Double) As Double
+    Private Function PlaceOptional(parts As List(Of Placement), cutLength As Double, gap As Double) As Double
         If parts.Count = 0 Then Return 0
-        Dim rowLength = Math.Max(usedLength, parts.Max(Function(p) p.W))
+        Dim rowLength = Math.Max(cutLength, parts.Max(Function(p) p.W))
         Dim rowBottom = -gap, rowHeight = 0.0, x = 0.0
         For Each part In parts
             If x > 0 AndAlso x + part.W > rowLength Then

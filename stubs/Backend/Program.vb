@@ -2,7 +2,8 @@
 ' POST /api/session-check, GET /api/ad), which can't be had here. An HTTP server on 127.0.0.1:
 '   syvelin_backend --port 5080 [--version 1.0.0]
 ' The program is pointed at it with SYVELIN_BACKEND_URL=http://127.0.0.1:5080. Logins are kept in
-' memory while it runs: the first login locks an email to its device_id.
+' memory while it runs: the first login locks an email to its device_id. The ad's image is /ad.png
+' and its link /ad, a small page.
 Imports System.Collections.Concurrent
 Imports System.Net
 Imports System.Text
@@ -47,10 +48,14 @@ Module Program
             Case "GET /api/version"
                 Respond(response, 200, New With {.software_enabled = True, .current_version = version, .update_url = "", .force_update = False, .maintenance_message = ""})
             Case "GET /api/ad"
-                Respond(response, 200, New With {.active = True, .image_url = baseUrl & "/ad.png", .click_url = ""})
+                Respond(response, 200, New With {.active = True, .image_url = baseUrl & "/ad.png", .click_url = baseUrl & "/ad"})
             Case "GET /ad.png"
                 response.ContentType = "image/png"
                 response.OutputStream.Write(BlankPng)
+                response.Close()
+            Case "GET /ad"
+                response.ContentType = "text/html; charset=utf-8"
+                response.OutputStream.Write(Encoding.UTF8.GetBytes("<!DOCTYPE html><title>Advertisement</title><p>The ad's page, served by the backend stand-in.</p>"))
                 response.Close()
             Case "POST /api/login"
                 Dim body = ReadBody(request)

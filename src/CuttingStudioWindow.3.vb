@@ -281,6 +281,8 @@ Partial Public Class CuttingStudioWindow
             Return
         End If
 
+        ' The old selection is dropped while its objects are still on the canvas.
+        ClearSelection()
         ' The selection rectangle is added back first, then the cut-area boundary and text resize
         ' visuals, because the clear removed all of them.
         designCanvas.Children.Clear()
@@ -313,10 +315,12 @@ Partial Public Class CuttingStudioWindow
             ' empty or unreadable file therefore keeps the current canvas.
             If doc.Parts.Count = 0 Then Throw New InvalidDataException("No vector parts found.")
 
-            ' Clearing the children also removes the selection rectangle, so it is added back and
-            ' lifted above every part.
+            ' Clearing the children also removes the selection rectangle and the cut-area
+            ' boundary, so both are added back and the rectangle is lifted above every part.
+            ClearSelection()
             designCanvas.Children.Clear()
             designCanvas.Children.Add(selectionRect)
+            EnsureCutAreaBoundaryVisual()
             Controls.Panel.SetZIndex(selectionRect, 5000)
             items.Clear()
             itemGroupIds.Clear()

@@ -108,7 +108,7 @@ Partial Public Class CuttingStudioWindow
             PushDirectAction("Add Other SVG",
                 Sub()
                     ' Undo removes the parts from the canvas, items and the layer rows. Redo adds
-                    ' them back in the same order.
+                    ' them back in the same order and selects them again.
                     For Each fe In addItemsList
                         RemoveExistingItem(fe)
                     Next
@@ -117,6 +117,11 @@ Partial Public Class CuttingStudioWindow
                     For Each fe In addItemsList
                         ReAddExistingItem(fe)
                     Next
+                    ClearSelection()
+                    For Each fe In addItemsList
+                        AddToSelection(fe)
+                    Next
+                    UpdatePrimarySelection()
                 End Sub)
             UpdateRulers()
             ShowStatus($"Added SVG below existing artwork: {newItems.Count} part(s) | {IO.Path.GetFileName(dialog.FileName)}")

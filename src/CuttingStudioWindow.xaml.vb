@@ -51,16 +51,12 @@ Partial Public Class CuttingStudioWindow
                 ' place.
                 PushDirectAction("Text",
                     Sub()
-                        designCanvas.Children.Remove(created)
-                        items.Remove(created)
-                        layersList.Items.Remove(created.Tag)
+                        RemoveExistingItem(created)
                         itemGroupIds.Remove(created)
                         ClearSelection()
                     End Sub,
                     Sub()
-                        designCanvas.Children.Add(created)
-                        items.Add(created)
-                        layersList.Items.Add(CStr(created.Tag))
+                        ReAddExistingItem(created)
                         SelectItem(created)
                     End Sub)
             End If

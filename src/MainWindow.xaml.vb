@@ -460,7 +460,7 @@ Partial Public Class CuttingStudioWindow
     ''' <summary>
     ''' Returns Nothing on any failure. Known shape types are rebuilt property by property; other
     ''' elements go through XamlWriter/XamlReader, which drops event handlers and bindings. Rotation
-    ''' is copied in every branch, and the canvas position is left to the caller.
+    ''' and mirror are copied in every branch, and the canvas position is left to the caller.
     ''' </summary>
     Private Function CloneElement(source As FrameworkElement) As FrameworkElement
         Try
@@ -475,7 +475,7 @@ Partial Public Class CuttingStudioWindow
                     .Cursor = Cursors.SizeAll
                 }
 
-                SetItemRotation(clone, GetCurrentRotation(source))
+                SetItemTransformState(clone, GetCurrentRotation(source), IsHorizontallyMirrored(source))
                 Return clone
             End If
 
@@ -489,7 +489,7 @@ Partial Public Class CuttingStudioWindow
                     .StrokeThickness = 0.7,
                     .Cursor = Cursors.SizeAll
                 }
-                SetItemRotation(clone, GetCurrentRotation(source))
+                SetItemTransformState(clone, GetCurrentRotation(source), IsHorizontallyMirrored(source))
                 Return clone
             ElseIf TypeOf source Is Ellipse Then
                 Dim ell As Ellipse = CType(source, Ellipse)
@@ -501,7 +501,7 @@ Partial Public Class CuttingStudioWindow
                     .StrokeThickness = 0.7,
                     .Cursor = Cursors.SizeAll
                 }
-                SetItemRotation(clone, GetCurrentRotation(source))
+                SetItemTransformState(clone, GetCurrentRotation(source), IsHorizontallyMirrored(source))
                 Return clone
             ElseIf TypeOf source Is Line Then
                 Dim ln As Line = CType(source, Line)
@@ -514,7 +514,7 @@ Partial Public Class CuttingStudioWindow
                     .StrokeThickness = ln.StrokeThickness,
                     .Cursor = Cursors.SizeAll
                 }
-                SetItemRotation(clone, GetCurrentRotation(source))
+                SetItemTransformState(clone, GetCurrentRotation(source), IsHorizontallyMirrored(source))
                 Return clone
             ElseIf TypeOf source Is Polyline Then
                 Dim pl As Polyline = CType(source, Polyline)
@@ -525,13 +525,13 @@ Partial Public Class CuttingStudioWindow
                     .StrokeThickness = pl.StrokeThickness,
                     .Cursor = Cursors.SizeAll
                 }
-                SetItemRotation(clone, GetCurrentRotation(source))
+                SetItemTransformState(clone, GetCurrentRotation(source), IsHorizontallyMirrored(source))
                 Return clone
             Else
                 Dim xaml As String = XamlWriter.Save(source)
                 Dim clone As FrameworkElement = TryCast(XamlReader.Parse(xaml), FrameworkElement)
                 If clone IsNot Nothing Then
-                    SetItemRotation(clone, GetCurrentRotation(source))
+                    SetItemTransformState(clone, GetCurrentRotation(source), IsHorizontallyMirrored(source))
                 End If
                 Return clone
             End If

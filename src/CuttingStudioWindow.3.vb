@@ -235,9 +235,8 @@ Partial Public Class CuttingStudioWindow
     End Sub
 
     Private Function MakeGridBrush() As Brush
-        ' A grid cell is 25 canvas units. At the import scale of 0.5 units per millimetre, that
-        ' covers 50 mm.
-        Dim step1 = MaxViewZoom * 0.5
+        ' A grid cell covers 50 mm, which at 0.5 canvas units per millimetre is 25 canvas units.
+        Dim step1 = 50.0 * PixelsPerMm
         Dim drawingGroup = New DrawingGroup()
         drawingGroup.Children.Add(New GeometryDrawing(Brushes.White, Nothing, New RectangleGeometry(New Rect(0, 0, step1, step1))))
 
@@ -315,13 +314,15 @@ Partial Public Class CuttingStudioWindow
             ' empty or unreadable file therefore keeps the current canvas.
             If doc.Parts.Count = 0 Then Throw New InvalidDataException("No vector parts found.")
 
-            ' Clearing the children also removes the selection rectangle and the cut-area
-            ' boundary, so both are added back and the rectangle is lifted above every part.
+            ' Clearing the children also removes the selection rectangle, the cut-area boundary
+            ' and the text resize visuals, so all are added back, as in NewDesign, and the
+            ' rectangle is lifted above every part.
             ClearSelection()
             designCanvas.Children.Clear()
             designCanvas.Children.Add(selectionRect)
             EnsureCutAreaBoundaryVisual()
             Controls.Panel.SetZIndex(selectionRect, 5000)
+            EnsureTextResizeVisuals()
             items.Clear()
             itemGroupIds.Clear()
             layersList.Items.Clear()

@@ -34,7 +34,7 @@ Partial Public Class CuttingStudioWindow
             End If
             Dim targetGapMm As Double = 10
             Dim targetLeft = insertLeft
-            Dim targetTop = insertBottom + targetGapMm
+            Dim targetTop = insertBottom + targetGapMm * PixelsPerMm
             Dim createdParts As New List(Of Tuple(Of FrameworkElement, Double, Double, Double, Double))
             For Each part In document.Parts
                 Dim geometry = part.Geometry.CloneCurrentValue()

@@ -736,8 +736,13 @@ Public Class ImageResizeWindow
         Dim inputFolder As String = Path.GetDirectoryName(filesToProcess(0))
         currentOutputFolder = Path.Combine(inputFolder, "reduced_pic")
         ' The output folder is created before the buttons are disabled and before the Try block
-        ' starts.
-        Directory.CreateDirectory(currentOutputFolder)
+        ' starts. A folder that cannot be created is reported, and nothing is processed.
+        Try
+            Directory.CreateDirectory(currentOutputFolder)
+        Catch ex As Exception
+            MessageBox.Show("Could not create the output folder." & Environment.NewLine & ex.Message, "Image Resize", MessageBoxButton.OK, MessageBoxImage.Error)
+            Exit Sub
+        End Try
 
         ' Reduce stays disabled while the loop runs, so a second click cannot start an overlapping
         ' batch. The Finally block re-enables it. Open Output is enabled again only after a full
@@ -753,6 +758,7 @@ Public Class ImageResizeWindow
 
         Dim success As Integer = 0
         Dim failed As Integer = 0
+        Dim writtenOutputs As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         ' The target uses 1024 bytes per KB. For example, a 30 KB target allows 30720 bytes, and
         ' HumanKb divides by the same factor.
         Dim targetBytes As Long = CLng(targetKb) * 1024
@@ -764,11 +770,11 @@ Public Class ImageResizeWindow
                 txtStatus.Text = $"Reducing {i + 1}/{filesToProcess.Count}: {Path.GetFileName(sourceFile)}"
                 resizeLoadingDetail.Text = $"{i + 1} / {filesToProcess.Count} images  •  target {targetKb} KB"
 
-                ' The original size is read before compression. The DONE line then compares source
-                ' size with output size.
-                Dim originalBytes = New FileInfo(sourceFile).Length
-
                 Try
+                    ' The original size is read before compression. The DONE line then compares
+                    ' source size with output size.
+                    Dim originalBytes = New FileInfo(sourceFile).Length
+
                     ' CompressFile is Shared and touches no controls, so it can run on the thread
                     ' pool. Code after the Await resumes on the UI thread, which is why the list
                     ' and the counters can be updated directly.
@@ -777,19 +783,19 @@ Public Class ImageResizeWindow
 
                     ' Prevent duplicate output names from overwriting each other.
                     If File.Exists(outPath) Then
-                        ' A numeric suffix is added only when an earlier file in this batch has
-                        ' the same base name, compared case-insensitively. For example, photo.jpg
+                        ' A numeric suffix is added only when an earlier file in this batch wrote
+                        ' this output name, compared case-insensitively. For example, photo.jpg
                         ' then photo.png gives photo.webp and photo_2.webp, where the suffix is
                         ' the 1-based position. A same-named file left from an earlier run is
                         ' overwritten.
-                        Dim alreadyConvertedSameName = filesToProcess.Take(i).Any(
-                            Function(prev) String.Equals(Path.GetFileNameWithoutExtension(prev), Path.GetFileNameWithoutExtension(sourceFile), StringComparison.OrdinalIgnoreCase))
+                        Dim alreadyConvertedSameName = writtenOutputs.Contains(outPath)
                         If alreadyConvertedSameName Then
                             outPath = Path.Combine(currentOutputFolder, Path.GetFileNameWithoutExtension(sourceFile) & "_" & (i + 1).ToString() & ".webp")
                         End If
                     End If
 
                     File.WriteAllBytes(outPath, result.Bytes)
+                    writtenOutputs.Add(outPath)
 
                     Dim outInfo As New FileInfo(outPath)
                     success += 1

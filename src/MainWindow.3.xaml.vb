@@ -265,8 +265,11 @@ Partial Public Class MainWindow
             .BorderThickness = New Thickness(1),
             .Padding = New Thickness(10)
         }
-        Dim sp As New StackPanel
+        ' A DockPanel, not a StackPanel, so the last child fills the rest of the panel's height and
+        ' a scroll viewer in it gets a finite height to scroll within.
+        Dim sp As New DockPanel
         sp.Children.Add(New TextBlock With {.Text = title, .Foreground = textWhite, .FontSize = 16, .FontWeight = FontWeights.Bold, .Margin = New Thickness(2, 0, 0, 8)})
+        DockPanel.SetDock(sp.Children(0), Dock.Top)
         b.Child = sp
         Return b
     End Function
@@ -333,7 +336,13 @@ Partial Public Class MainWindow
                                 $"PDF imported: {currentSvg.Parts.Count} vector part(s) • size normalized to mm",
                                 $"SVG imported: {currentSvg.Parts.Count} real vector part(s)")
         Catch ex As Exception
+            ' The old document is dropped, so its plan, list and previews go with it.
             currentSvg = Nothing
+            currentPlan = Nothing
+            btnExport.IsEnabled = False
+            partsList.Items.Clear()
+            nestCanvas.Children.Clear()
+            DrawSourcePreview()
             MessageBox.Show(ex.Message, "Vector Import Error", MessageBoxButton.OK, MessageBoxImage.Error)
             txtStatus.Text = "Vector import error"
         Finally

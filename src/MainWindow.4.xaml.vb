@@ -452,7 +452,10 @@ Partial Public Class MainWindow
         optionalGroup.SetAttributeValue("id", "AR_NEST_OPTIONAL")
 
         For Each placement In currentPlan.Placements
-            If includeOptional OrElse Not String.Equals(placement.Area, "optional", StringComparison.OrdinalIgnoreCase) Then
+            ' A placement is optional when it is tagged so, or when it sits in the optional strip
+            ' at negative Y, as every optional placement does.
+            Dim isOptional = String.Equals(placement.Area, "optional", StringComparison.OrdinalIgnoreCase) OrElse placement.YMm < 0
+            If includeOptional OrElse Not isOptional Then
                 ' First throws if a placement refers to no part. The exception reaches the "Export
                 ' failed" message in ExportSvg, whereas the preview silently skips such parts.
                 Dim part = currentSvg.Parts.First(Function(p) p.Index = placement.SourceIndex)
@@ -486,7 +489,7 @@ Partial Public Class MainWindow
                 ' Ids are zero-padded to three digits, for example part_007.
                 geomElement.SetAttributeValue("id", $"part_{part.Index:000}")
 
-                If String.Equals(placement.Area, "optional", StringComparison.OrdinalIgnoreCase) Then
+                If isOptional Then
                     optionalGroup.Add(geomElement)
                 Else
                     cutGroup.Add(geomElement)

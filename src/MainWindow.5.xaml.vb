@@ -34,7 +34,8 @@ Partial Public Class MainWindow
         sb.AppendLine("q")
         sb.AppendLine("0 0 0 rg")
         For Each pl In currentPlan.Placements
-            If Not includeOptional AndAlso String.Equals(pl.Area, "optional", StringComparison.OrdinalIgnoreCase) Then
+            ' As in the SVG export, a placement in the optional strip at negative Y is optional too.
+            If Not includeOptional AndAlso (String.Equals(pl.Area, "optional", StringComparison.OrdinalIgnoreCase) OrElse pl.YMm < 0) Then
                 Continue For
             End If
             ' Parts are matched by their index, which the worker returns as sourceIndex. Placements

@@ -279,10 +279,13 @@ Partial Public Class MainWindow
         sourceScroll.VerticalScrollBarVisibility = ScrollBarVisibility.Auto
         sourceScroll.PanningMode = PanningMode.Both
         AddHandler sourceScroll.PreviewMouseWheel, AddressOf SourceScroll_MouseWheel
-        ' This cast requires PanelBox to return a Border whose Child is a StackPanel. Any other
-        ' child type throws InvalidCastException here.
-        CType(left.Child, StackPanel).Children.Add(sourceScroll)
-        CType(left.Child, StackPanel).Children.Add(BuildZoomBar(True))
+        ' This cast requires PanelBox to return a Border whose Child is a DockPanel. Any other
+        ' child type throws InvalidCastException here. The zoom bar is docked at the bottom
+        ' first, so the scroll viewer added last fills the height between title and zoom bar.
+        Dim sourceZoomBar = BuildZoomBar(True)
+        DockPanel.SetDock(sourceZoomBar, Dock.Bottom)
+        CType(left.Child, DockPanel).Children.Add(sourceZoomBar)
+        CType(left.Child, DockPanel).Children.Add(sourceScroll)
         viewGrid.Children.Add(left)
 
         Dim right As Border = PanelBox("NESTING / PLOTTER LAYOUT")
@@ -291,7 +294,7 @@ Partial Public Class MainWindow
         Dim nestGrid As New Grid()
         nestGrid.RowDefinitions.Add(New RowDefinition() With {.Height = New GridLength(1, GridUnitType.Star)})
         nestGrid.RowDefinitions.Add(New RowDefinition() With {.Height = GridLength.Auto})
-        CType(right.Child, StackPanel).Children.Add(nestGrid)
+        CType(right.Child, DockPanel).Children.Add(nestGrid)
         nestCanvas.Background = Brushes.White
         nestCanvas.Width = 1200
         nestCanvas.Height = 800
@@ -374,13 +377,13 @@ Partial Public Class MainWindow
         bottom.Children.Add(partsBorder)
 
         nestingView = content
+        ' content was added to root earlier. It is removed before it goes into moduleHost, because
+        ' a WPF element can have only one parent.
+        root.Children.Remove(content)
         ' The nesting view is shown through moduleHost, so swapping moduleHost.Content changes
         ' which tool occupies column 1.
         moduleHost.Content = nestingView
         Grid.SetColumn(moduleHost, 1)
-        ' content was added to root earlier. It is removed here so moduleHost is its only parent,
-        ' because a WPF element can have only one.
-        root.Children.Remove(content)
         root.Children.Add(moduleHost)
 
         ' This runs after every AddNavigation call, so every link exists when it runs.

@@ -888,6 +888,9 @@ Public Class PpfCostCalculatorWindow
         For Each pathElement In GetPreviewSvgPaths().ToList()
             previewCanvas.Children.Remove(pathElement)
         Next
+        ' The removed parts can no longer be selected or dragged.
+        selectedPreviewPart = Nothing
+        draggingPreviewPart = Nothing
         txtSvgInfo.Text = "No SVG loaded. Enter cut-area dimensions on the right."
         UpdateModeVisuals()
         Recalculate()

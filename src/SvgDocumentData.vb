@@ -233,7 +233,7 @@ Public Class SvgDocumentData
 
     Private Shared Function ParseLengthMm(value As String) As Double
         If String.IsNullOrWhiteSpace(value) Then Return 0
-        Dim m = Regex.Match(value, "^\s*([0-9.+\-eE]+)\s*(in|mm|cm|px)?", RegexOptions.IgnoreCase)
+        Dim m = Regex.Match(value, "^\s*([0-9.+\-eE]+)\s*(in|mm|cm|pt|px)?", RegexOptions.IgnoreCase)
         If Not m.Success Then Return 0
         Dim n As Double
         If Not Double.TryParse(m.Groups(1).Value, NumberStyles.Float, CultureInfo.InvariantCulture, n) Then Return 0
@@ -241,6 +241,7 @@ Public Class SvgDocumentData
             Case "in" : Return n * 25.4
             Case "cm" : Return n * 10
             Case "mm" : Return n
+            Case "pt" : Return n * 25.4 / 72.0
             ' Unitless, px and any other suffix are read as 96 pixels per inch, so 96 becomes 25.4
             ' mm.
             Case Else : Return n * 25.4 / 96.0

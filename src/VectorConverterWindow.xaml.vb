@@ -231,8 +231,9 @@ Public Class VectorConverterWindow
         ' The index is checked against files because clearing the list also raises
         ' SelectionChanged with index -1.
         If idx < 0 OrElse idx >= files.Count Then Exit Sub
-        ' Size is shown in KiB with one decimal. For example, 2560 bytes shows as "2.5 KB".
-        Dim file = files(idx) : previewPanel.Children.Clear() : fileInfo.Text = Path.GetFileName(file) & "   |   " & ((New IO.FileInfo(file)).Length / 1024).ToString("0.0") & " KB"
+        ' Size is shown in KiB with one decimal. For example, 2560 bytes shows as "2.5 KB". A file
+        ' moved or deleted since it was listed shows as not found.
+        Dim file = files(idx) : previewPanel.Children.Clear() : fileInfo.Text = Path.GetFileName(file) & "   |   " & If(IO.File.Exists(file), ((New IO.FileInfo(file)).Length / 1024).ToString("0.0") & " KB", "file not found")
         previewPanel.Children.Add(New TextBlock() With {.Text = Path.GetExtension(file).TrimStart("."c).ToUpperInvariant() & " VECTOR FILE" & Environment.NewLine & Environment.NewLine & "Preview rendering will be enabled with the conversion engine.", .Foreground = pale, .TextAlignment = TextAlignment.Center, .TextWrapping = TextWrapping.Wrap, .HorizontalAlignment = HorizontalAlignment.Center, .VerticalAlignment = VerticalAlignment.Center})
     End Sub
     Private Sub ChooseOutput(ByVal sender As Object, ByVal e As RoutedEventArgs)

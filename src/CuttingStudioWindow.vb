@@ -110,6 +110,14 @@ Partial Public Class CuttingStudioWindow
     ''' </summary>
     Private ReadOnly itemGroupIds As New Dictionary(Of FrameworkElement, Guid)()
     Private groupButton As Button = Nothing
+    Private Enum StudioTool
+        [Select] = 0
+        Rectangle = 1
+        Circle = 2
+        Pencil = 3
+        Line = 4
+        Text = 5
+    End Enum
     ''' <summary>
     ''' Select is a VB keyword, so the enum member needs brackets.
     ''' </summary>

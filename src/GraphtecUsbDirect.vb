@@ -4,20 +4,6 @@ Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Windows
 
-Partial Public Class CuttingStudioWindow
-    Inherits Window
-
-    Private Enum StudioTool
-        [Select] = 0
-        Rectangle = 1
-        Circle = 2
-        Pencil = 3
-        Line = 4
-        Text = 5
-    End Enum
-
-End Class
-
 ''' <summary>
 ''' Static helper that converts millimetre paths to HPGL and writes them straight to the first
 ''' Graphtec USB printer-class interface.

@@ -236,25 +236,25 @@ Partial Public Class CuttingStudioWindow
 
     Private Function MakeGridBrush() As Brush
         ' A grid cell covers 50 mm, which at 0.5 canvas units per millimetre is 25 canvas units.
-        Dim step1 = 50.0 * PixelsPerMm
+        Dim gridStep = 50.0 * PixelsPerMm
         Dim drawingGroup = New DrawingGroup()
-        drawingGroup.Children.Add(New GeometryDrawing(Brushes.White, Nothing, New RectangleGeometry(New Rect(0, 0, step1, step1))))
+        drawingGroup.Children.Add(New GeometryDrawing(Brushes.White, Nothing, New RectangleGeometry(New Rect(0, 0, gridStep, gridStep))))
 
         Dim gridPen = New Pen(New SolidColorBrush(Color.FromRgb(224, 232, 239)), 0.7)
         Dim gridGeometry = New GeometryGroup()
         ' Each tile draws only its right and bottom edges, so neighbouring tiles never draw the
         ' same line twice.
-        gridGeometry.Children.Add(New LineGeometry(New Point(step1, 0), New Point(step1, step1)))
-        gridGeometry.Children.Add(New LineGeometry(New Point(0, step1), New Point(step1, step1)))
+        gridGeometry.Children.Add(New LineGeometry(New Point(gridStep, 0), New Point(gridStep, gridStep)))
+        gridGeometry.Children.Add(New LineGeometry(New Point(0, gridStep), New Point(gridStep, gridStep)))
         drawingGroup.Children.Add(New GeometryDrawing(Nothing, gridPen, gridGeometry))
 
         Dim gridBrush = New DrawingBrush(drawingGroup)
         gridBrush.TileMode = TileMode.Tile
         ' Absolute viewport and viewbox units with no stretch keep each tile at a fixed canvas
         ' size, however large the canvas is.
-        gridBrush.Viewport = New Rect(0, 0, step1, step1)
+        gridBrush.Viewport = New Rect(0, 0, gridStep, gridStep)
         gridBrush.ViewportUnits = BrushMappingMode.Absolute
-        gridBrush.Viewbox = New Rect(0, 0, step1, step1)
+        gridBrush.Viewbox = New Rect(0, 0, gridStep, gridStep)
         gridBrush.ViewboxUnits = BrushMappingMode.Absolute
         gridBrush.Stretch = Stretch.None
         ' The brush never changes after this, so it is frozen.

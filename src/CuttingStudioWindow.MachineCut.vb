@@ -136,9 +136,9 @@ Partial Public Class CuttingStudioWindow
     Private Async Function CutCameo4Async() As Task
         ' The first CUT press only sizes the canvas to the Cameo area and returns. The job is sent
         ' on a later press, once the canvas already matches 600 x 300 mm within MinViewZoom.
-        If Not cameOProfilePrepared OrElse Math.Abs(designCanvas.Width / 0.5 - CameoMaxLengthMm) > MinViewZoom OrElse Math.Abs(designCanvas.Height / 0.5 - CameoMaxWidthMm) > MinViewZoom Then
+        If Not cameoProfilePrepared OrElse Math.Abs(designCanvas.Width / 0.5 - CameoMaxLengthMm) > MinViewZoom OrElse Math.Abs(designCanvas.Height / 0.5 - CameoMaxWidthMm) > MinViewZoom Then
             SetPhysicalCutArea(CameoMaxLengthMm, CameoMaxWidthMm)
-            cameOProfilePrepared = True
+            cameoProfilePrepared = True
             ShowStatus("Cameo 4 ready | Cut Area 600 x 300 mm | check layout/settings, then press CUT again")
             MessageBox.Show("CAMEO 4 READY" & Environment.NewLine & Environment.NewLine &
                             "Cut Area: 600 mm LENGTH x 300 mm WIDTH." & Environment.NewLine &

@@ -426,7 +426,7 @@ Partial Public Class CuttingStudioWindow
 
     Private Sub MachineSelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         ' A different machine needs its profile prepared again.
-        cameOProfilePrepared = False
+        cameoProfilePrepared = False
         graphtecProfilePrepared = False
         If machineBox.SelectedItem IsNot Nothing Then
             ShowMachineCutAreaBoundary()
@@ -530,7 +530,7 @@ Partial Public Class CuttingStudioWindow
         Dim result As New CutPathBuildResult()
         ' The page polygon is built in canvas units (mm × 0.5) to match the transformed shape
         ' points.
-        Dim pagePolygon = MachineTexts.BuildCutAreaRectPolygon(pageLengthMm * 0.5, pageWidthMm * 0.5)
+        Dim pagePolygon = MachineCutArea.BuildCutAreaRectPolygon(pageLengthMm * 0.5, pageWidthMm * 0.5)
 
         designCanvas.UpdateLayout()
 
@@ -592,7 +592,7 @@ Partial Public Class CuttingStudioWindow
                     If points.Count > 1 Then
                         ' One point outside the page rejects the whole item, so an object is
                         ' either cut completely or not at all.
-                        If points.Any(Function(p) Not MachineTexts.IsPointInsideMachineCutArea(p, pagePolygon)) Then
+                        If points.Any(Function(p) Not MachineCutArea.IsPointInsideMachineCutArea(p, pagePolygon)) Then
                             itemIsOutside = True
                             Exit For
                         End If

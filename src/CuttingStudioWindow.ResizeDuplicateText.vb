@@ -29,19 +29,19 @@ Partial Public Class CuttingStudioWindow
     Private Sub UpdateTextResizeVisuals()
         EnsureTextResizeVisuals()
 
-        Dim tb As FrameworkElement = selectedItem
-        Dim supportedResizeItem = TypeOf tb Is TextBlock OrElse TypeOf tb Is Rectangle OrElse TypeOf tb Is Ellipse
+        Dim resizeItem As FrameworkElement = selectedItem
+        Dim supportedResizeItem = TypeOf resizeItem Is TextBlock OrElse TypeOf resizeItem Is Rectangle OrElse TypeOf resizeItem Is Ellipse
         ' Handles appear only for a single selected TextBlock, Rectangle or Ellipse that is still
         ' registered in items. Anything else, including a multi-selection, hides them.
-        If tb Is Nothing OrElse Not supportedResizeItem OrElse selectedItems.Count <> 1 OrElse Not items.Contains(tb) Then
+        If resizeItem Is Nothing OrElse Not supportedResizeItem OrElse selectedItems.Count <> 1 OrElse Not items.Contains(resizeItem) Then
             HideTextResizeVisuals()
             Return
         End If
 
-        tb.UpdateLayout()
+        resizeItem.UpdateLayout()
         designCanvas.UpdateLayout()
 
-        Dim bounds As Rect = GetItemBounds(tb)
+        Dim bounds As Rect = GetItemBounds(resizeItem)
         ' Bounds under 1 unit hide the handles instead of stacking all eight on one point.
         If bounds.IsEmpty OrElse bounds.Width < 1 OrElse bounds.Height < 1 Then
             HideTextResizeVisuals()
@@ -96,17 +96,17 @@ Partial Public Class CuttingStudioWindow
 
     Private Sub TextResize_DragStarted(sender As Object, e As DragStartedEventArgs)
         Dim handleThumb As Thumb = TryCast(sender, Thumb)
-        Dim tb As FrameworkElement = selectedItem
-        Dim supportedResizeItem = TypeOf tb Is TextBlock OrElse TypeOf tb Is Rectangle OrElse TypeOf tb Is Ellipse
-        If handleThumb Is Nothing OrElse tb Is Nothing OrElse Not supportedResizeItem Then Return
+        Dim resizeItem As FrameworkElement = selectedItem
+        Dim supportedResizeItem = TypeOf resizeItem Is TextBlock OrElse TypeOf resizeItem Is Rectangle OrElse TypeOf resizeItem Is Ellipse
+        If handleThumb Is Nothing OrElse resizeItem Is Nothing OrElse Not supportedResizeItem Then Return
 
-        textResizeTarget = tb
+        textResizeTarget = resizeItem
         textResizeDirection = CStr(handleThumb.Tag)
         textResizeStartMouse = Mouse.GetPosition(designCanvas)
-        textResizeStartBounds = GetItemBounds(tb)
-        textResizeStartLeft = SafeCanvasLeft(tb)
-        textResizeStartTop = SafeCanvasTop(tb)
-        Dim startTextBlock As TextBlock = TryCast(tb, TextBlock)
+        textResizeStartBounds = GetItemBounds(resizeItem)
+        textResizeStartLeft = SafeCanvasLeft(resizeItem)
+        textResizeStartTop = SafeCanvasTop(resizeItem)
+        Dim startTextBlock As TextBlock = TryCast(resizeItem, TextBlock)
         If startTextBlock IsNot Nothing Then
             Dim startScale As ScaleTransform = GetTextScale(startTextBlock)
             textResizeStartScaleX = startScale.ScaleX
@@ -119,8 +119,8 @@ Partial Public Class CuttingStudioWindow
             ' Width/Height may be NaN (auto) or zero. In that case the rendered size, at least 1,
             ' is used so the ratio in DragDelta has a real starting value. Text leaves these at 0
             ' because it is scaled, not sized.
-            textResizeStartWidth = If(Double.IsNaN(tb.Width) OrElse tb.Width <= 0, Math.Max(1, tb.ActualWidth), tb.Width)
-            textResizeStartHeight = If(Double.IsNaN(tb.Height) OrElse tb.Height <= 0, Math.Max(1, tb.ActualHeight), tb.Height)
+            textResizeStartWidth = If(Double.IsNaN(resizeItem.Width) OrElse resizeItem.Width <= 0, Math.Max(1, resizeItem.ActualWidth), resizeItem.Width)
+            textResizeStartHeight = If(Double.IsNaN(resizeItem.Height) OrElse resizeItem.Height <= 0, Math.Max(1, resizeItem.ActualHeight), resizeItem.Height)
         End If
         isTextResizing = True
         isDragging = False

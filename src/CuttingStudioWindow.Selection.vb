@@ -97,7 +97,7 @@ Partial Public Class CuttingStudioWindow
 
             ' Capture affected items for undo (position and angle restore)
             Dim affectedPos As Dictionary(Of FrameworkElement, Point) = rightRotateUndoPositions
-            Dim affectedItems As Dictionary(Of FrameworkElement, Double) = rightRotateUndoAngles
+            Dim affectedAngles As Dictionary(Of FrameworkElement, Double) = rightRotateUndoAngles
 
             ' Capture post-rotation positions for redo
             Dim redoPositions As Dictionary(Of FrameworkElement, Point) =
@@ -115,7 +115,7 @@ Partial Public Class CuttingStudioWindow
             rightRotateUndoAngles = Nothing
 
             ' Push undo
-            If affectedPos IsNot Nothing AndAlso affectedItems IsNot Nothing AndAlso
+            If affectedPos IsNot Nothing AndAlso affectedAngles IsNot Nothing AndAlso
                affectedPos.Keys.Any(Function(item) item IsNot Nothing) Then
                 PushDirectAction(
                     "Rotate",
@@ -124,8 +124,8 @@ Partial Public Class CuttingStudioWindow
                             If kvp.Key IsNot Nothing Then Canvas.SetLeft(kvp.Key, kvp.Value.X)
                             If kvp.Key IsNot Nothing Then Canvas.SetTop(kvp.Key, kvp.Value.Y)
                         Next
-                        If affectedItems IsNot Nothing Then
-                            For Each kvp In affectedItems
+                        If affectedAngles IsNot Nothing Then
+                            For Each kvp In affectedAngles
                                 ' SetItemRotation rebuilds the transform but keeps the item's
                                 ' horizontal mirror state.
                                 If kvp.Key IsNot Nothing Then SetItemRotation(kvp.Key, kvp.Value)

@@ -62,7 +62,7 @@ Partial Public Class CuttingStudioWindow
     Private ReadOnly depthBox As New TextBox()
     Private machineCutButton As Button = Nothing
     Private machineSettingsRow As WrapPanel = Nothing
-    Private cameOProfilePrepared As Boolean = False
+    Private cameoProfilePrepared As Boolean = False
     Private graphtecProfilePrepared As Boolean = False
 
     ''' <summary>

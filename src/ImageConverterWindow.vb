@@ -417,22 +417,22 @@ Public Class ImageConverterWindow
             End While
         End If
 
-        Using images As SixLabors.ImageSharp.Image = SixLabors.ImageSharp.Image.Load(source)
+        Using sourceImage As SixLabors.ImageSharp.Image = SixLabors.ImageSharp.Image.Load(source)
             Select Case target
                 Case "JPG"
                     ' Quality is passed only to the JPEG and WEBP encoders. The other formats use
                     ' their default settings.
-                    images.Save(outputPath, New JpegEncoder() With {.Quality = quality})
+                    sourceImage.Save(outputPath, New JpegEncoder() With {.Quality = quality})
                 Case "PNG"
-                    images.Save(outputPath, New PngEncoder())
+                    sourceImage.Save(outputPath, New PngEncoder())
                 Case "WEBP"
-                    images.Save(outputPath, New WebpEncoder() With {.Quality = quality})
+                    sourceImage.Save(outputPath, New WebpEncoder() With {.Quality = quality})
                 Case "BMP"
-                    images.Save(outputPath, New BmpEncoder())
+                    sourceImage.Save(outputPath, New BmpEncoder())
                 Case "GIF"
-                    images.Save(outputPath, New GifEncoder())
+                    sourceImage.Save(outputPath, New GifEncoder())
                 Case "TIFF"
-                    images.Save(outputPath, New TiffEncoder())
+                    sourceImage.Save(outputPath, New TiffEncoder())
             End Select
         End Using
     End Sub

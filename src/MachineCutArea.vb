@@ -3,7 +3,7 @@ Imports System.Windows
 ''' <summary>
 ''' Cut-area geometry for the Cutting Studio's machine jobs, in canvas units.
 ''' </summary>
-Friend NotInheritable Class MachineTexts
+Friend NotInheritable Class MachineCutArea
 
     ''' <summary>
     ''' The rectangle (0,0)-(width,height) as a closed polygon of its four corners.

@@ -197,13 +197,13 @@ Partial Public Class MainWindow
         Grid.SetRow(titleBar, 0)
         root.Children.Add(titleBar)
 
-        Dim orange As New Border() With {
+        Dim separator As New Border() With {
         .Height = 2,
         .Margin = New Thickness(0, 14, 0, 18),
         .Background = New SolidColorBrush(Color.FromRgb(34, 157, 230))
     }
-        Grid.SetRow(orange, 1)
-        root.Children.Add(orange)
+        Grid.SetRow(separator, 1)
+        root.Children.Add(separator)
 
         Dim content As New StackPanel() With {.Orientation = Orientation.Vertical}
 

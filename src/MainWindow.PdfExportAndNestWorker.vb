@@ -66,8 +66,8 @@ Partial Public Class MainWindow
                         Dim pt2 = TransformPdfPoint(ls.Point, sc, cosA, sinA, localOffX, localOffY, minY, widMm, mmToPt)
                         sb.AppendFormat(CultureInfo.InvariantCulture, "{0:0.###} {1:0.###} l" & vbLf, pt2.X, pt2.Y)
                     ElseIf TypeOf seg Is PolyLineSegment Then
-                        Dim pl2 = CType(seg, PolyLineSegment)
-                        For Each pt2 In pl2.Points
+                        Dim polyLine = CType(seg, PolyLineSegment)
+                        For Each pt2 In polyLine.Points
                             Dim px = TransformPdfPoint(pt2, sc, cosA, sinA, localOffX, localOffY, minY, widMm, mmToPt)
                             sb.AppendFormat(CultureInfo.InvariantCulture, "{0:0.###} {1:0.###} l" & vbLf, px.X, px.Y)
                         Next
@@ -115,34 +115,34 @@ Partial Public Class MainWindow
             ms.Write(contentFooter, 0, contentFooter.Length)
             objects.Add(ms.ToArray())
         End Using
-        Using ms2 As New MemoryStream()
+        Using pdfStream As New MemoryStream()
             Dim header = Encoding.ASCII.GetBytes("%PDF-1.4" & vbLf & "%TELVITIA" & vbLf)
-            ms2.Write(header, 0, header.Length)
+            pdfStream.Write(header, 0, header.Length)
             ' The leading 0 fills slot 0, so offsets(i) is the byte offset of object number i.
             Dim offsets = New List(Of Long)() From {0L}
             For i = 0 To objects.Count - 1
-                offsets.Add(ms2.Position)
-                Dim ob = Encoding.ASCII.GetBytes((i + 1).ToString(CultureInfo.InvariantCulture) & " 0 obj" & vbLf)
-                ms2.Write(ob, 0, ob.Length)
-                ms2.Write(objects(i), 0, objects(i).Length)
-                Dim ond = Encoding.ASCII.GetBytes(vbLf & "endobj" & vbLf)
-                ms2.Write(ond, 0, ond.Length)
+                offsets.Add(pdfStream.Position)
+                Dim objectHeader = Encoding.ASCII.GetBytes((i + 1).ToString(CultureInfo.InvariantCulture) & " 0 obj" & vbLf)
+                pdfStream.Write(objectHeader, 0, objectHeader.Length)
+                pdfStream.Write(objects(i), 0, objects(i).Length)
+                Dim objectFooter = Encoding.ASCII.GetBytes(vbLf & "endobj" & vbLf)
+                pdfStream.Write(objectFooter, 0, objectFooter.Length)
             Next
-            Dim xrefPos = ms2.Position
+            Dim xrefPos = pdfStream.Position
             Dim xrefHead = Encoding.ASCII.GetBytes("xref" & vbLf & "0 " & (objects.Count + 1).ToString(CultureInfo.InvariantCulture) & vbLf)
-            ms2.Write(xrefHead, 0, xrefHead.Length)
+            pdfStream.Write(xrefHead, 0, xrefHead.Length)
             ' Each xref entry must be exactly 20 bytes: 10-digit offset, space, 5-digit
             ' generation, space, flag, space, LF.
             Dim zero = Encoding.ASCII.GetBytes("0000000000 65535 f " & vbLf)
-            ms2.Write(zero, 0, zero.Length)
+            pdfStream.Write(zero, 0, zero.Length)
             For i = 1 To objects.Count
                 Dim line = Encoding.ASCII.GetBytes(offsets(i).ToString("0000000000", CultureInfo.InvariantCulture) & " 00000 n " & vbLf)
-                ms2.Write(line, 0, line.Length)
+                pdfStream.Write(line, 0, line.Length)
             Next
             Dim trailer = Encoding.ASCII.GetBytes("trailer" & vbLf & "<< /Size " & (objects.Count + 1).ToString(CultureInfo.InvariantCulture) &
                                                    " /Root 1 0 R >>" & vbLf & "startxref" & vbLf & xrefPos.ToString(CultureInfo.InvariantCulture) & vbLf & "%%EOF")
-            ms2.Write(trailer, 0, trailer.Length)
-            File.WriteAllBytes(fileName, ms2.ToArray())
+            pdfStream.Write(trailer, 0, trailer.Length)
+            File.WriteAllBytes(fileName, pdfStream.ToArray())
         End Using
     End Sub
 

@@ -67,7 +67,7 @@ Partial Public Class MainWindow
         sidebarAdHost.Children.Add(sidebarAdPlaceholder)
         sidebarFooter.Children.Add(sidebarAdCard)
 
-        Dim openArmButton As New Button() With {
+        Dim websiteButton As New Button() With {
             .Content = "Download SolteBex Template",
             .Height = 48,
             .Padding = New Thickness(8, 6, 8, 6),
@@ -80,8 +80,8 @@ Partial Public Class MainWindow
             .Cursor = Cursors.Hand,
             .ToolTip = "https://soltebex.com/"
         }
-        AddHandler openArmButton.Click, AddressOf OpenSolteBexWebsite
-        sidebarFooter.Children.Add(openArmButton)
+        AddHandler websiteButton.Click, AddressOf OpenSolteBexWebsite
+        sidebarFooter.Children.Add(websiteButton)
         sidebarDock.Children.Add(sidebarFooter)
         sidebarDock.Children.Add(sidebarInner)
         ' The header image is looked up next to the executable. If the file is missing, the text

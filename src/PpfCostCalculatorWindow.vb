@@ -460,25 +460,25 @@ Public Class PpfCostCalculatorWindow
 
         ' Geometry.Bounds already includes each geometry's own Transform, so these extents match
         ' what the transform group below maps.
-        Dim minXPx As Double = validBounds.Min(Function(b) b.Left) * unitScale
-        Dim minYPx As Double = validBounds.Min(Function(b) b.Top) * unitScale
-        Dim maxXPx As Double = validBounds.Max(Function(b) b.Right) * unitScale
-        Dim maxYPx As Double = validBounds.Max(Function(b) b.Bottom) * unitScale
+        Dim minXMm As Double = validBounds.Min(Function(b) b.Left) * unitScale
+        Dim minYMm As Double = validBounds.Min(Function(b) b.Top) * unitScale
+        Dim maxXMm As Double = validBounds.Max(Function(b) b.Right) * unitScale
+        Dim maxYMm As Double = validBounds.Max(Function(b) b.Bottom) * unitScale
 
-        Dim pxWidth As Double = Math.Max(0.001, maxXPx - minXPx)
-        Dim pxHeight As Double = Math.Max(0.001, maxYPx - minYPx)
+        Dim layoutWidthMm As Double = Math.Max(0.001, maxXMm - minXMm)
+        Dim layoutHeightMm As Double = Math.Max(0.001, maxYMm - minYMm)
 
         ' This leaves a 60 px margin on each side and at least 50 px of drawing room. Example:
         ' parts spanning 600 × 300 on a 1000 × 500 canvas give min(880/600, 380/300) ≈ 1.267 px
         ' per unit. That is a 760 × 380 drawing centred at offset (120, 60).
         Dim maxDrawWidth As Double = Math.Max(50, previewCanvas.ActualWidth - 120)
         Dim maxDrawHeight As Double = Math.Max(50, previewCanvas.ActualHeight - 120)
-        Dim scale As Double = Math.Min(maxDrawWidth / pxWidth, maxDrawHeight / pxHeight)
+        Dim scale As Double = Math.Min(maxDrawWidth / layoutWidthMm, maxDrawHeight / layoutHeightMm)
         If Double.IsNaN(scale) OrElse Double.IsInfinity(scale) OrElse scale <= 0 Then Return
 
         previewScalePxPerMm = scale
-        Dim drawWidth As Double = pxWidth * scale
-        Dim drawHeight As Double = pxHeight * scale
+        Dim drawWidth As Double = layoutWidthMm * scale
+        Dim drawHeight As Double = layoutHeightMm * scale
         Dim offsetX As Double = (previewCanvas.ActualWidth - drawWidth) / 2.0
         Dim offsetY As Double = (previewCanvas.ActualHeight - drawHeight) / 2.0
 
@@ -506,7 +506,7 @@ Public Class PpfCostCalculatorWindow
             group.Children.Add(New ScaleTransform(mmToPreviewPx, mmToPreviewPx))
             ' Moves the scaled minimum corner to the centring offset so the whole layout sits in
             ' the middle of the canvas.
-            group.Children.Add(New TranslateTransform(offsetX - minXPx * scale, offsetY - minYPx * scale))
+            group.Children.Add(New TranslateTransform(offsetX - minXMm * scale, offsetY - minYMm * scale))
             partGeometry.Transform = group
 
             Dim newPath As New Path() With {.Data = partGeometry}

@@ -104,13 +104,13 @@ Public Class SvgDocumentData
         ' group the whole document is searched.
         Dim layer = root.Descendants().FirstOrDefault(Function(g) g.Name.LocalName.Equals("g", StringComparison.OrdinalIgnoreCase) AndAlso If(CStr(g.Attribute("id")), "").Contains("Layer", StringComparison.OrdinalIgnoreCase))
         Dim source = If(layer IsNot Nothing, layer.Descendants(), root.Descendants())
-        Dim map As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"path", "polygon", "polyline", "rect", "circle", "ellipse", "line"}
+        Dim shapeNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"path", "polygon", "polyline", "rect", "circle", "ellipse", "line"}
         Dim result As New List(Of SvgVectorPart)
         Dim index = 0
 
         For Each elem In source
             Dim name = elem.Name.LocalName
-            If Not map.Contains(name) Then Continue For
+            If Not shapeNames.Contains(name) Then Continue For
             ' Shapes under defs, symbol, clipPath or mask are not drawn directly; this filter only
             ' runs when no layer group was found.
             If layer Is Nothing AndAlso elem.Ancestors().Any(Function(a) IsBlockedContainer(a.Name.LocalName)) Then Continue For
@@ -185,10 +185,9 @@ Public Class SvgDocumentData
 
     Private Shared Function EllipsePath(cx As Double, cy As Double, rx As Double, ry As Double) As String
         If rx <= 0 OrElse ry <= 0 Then Return ""
-        Dim n = CultureInfo.InvariantCulture
         ' A single arc whose start and end coincide draws nothing, so the ellipse is two
         ' half-arcs. Example: cx=50 cy=0 r=10 runs 40,0 to 60,0 and back.
-        Return String.Format(n, "M{0} {1} A{2} {3} 0 1 0 {4} {1} A{2} {3} 0 1 0 {0} {1} Z", cx - rx, cy, rx, ry, cx + rx)
+        Return String.Format(CultureInfo.InvariantCulture, "M{0} {1} A{2} {3} 0 1 0 {4} {1} A{2} {3} 0 1 0 {0} {1} Z", cx - rx, cy, rx, ry, cx + rx)
     End Function
 
     Private Shared Function NumAttr(elem As XElement, name As String) As Double
@@ -201,9 +200,9 @@ Public Class SvgDocumentData
         Dim list As New List(Of Double)
         ' Matches SVG's compact number syntax, so "1,2 3-4" yields 1, 2, 3, -4 and ".5.5" yields
         ' 0.5, 0.5.
-        For Each mm As Match In Regex.Matches(If(text, ""), "[-+]?(?:\d*\.\d+|\d+\.?)(?:[eE][-+]?\d+)?")
+        For Each numberMatch As Match In Regex.Matches(If(text, ""), "[-+]?(?:\d*\.\d+|\d+\.?)(?:[eE][-+]?\d+)?")
             Dim v As Double
-            If Double.TryParse(mm.Value, NumberStyles.Float, CultureInfo.InvariantCulture, v) Then list.Add(v)
+            If Double.TryParse(numberMatch.Value, NumberStyles.Float, CultureInfo.InvariantCulture, v) Then list.Add(v)
         Next
         Return list
     End Function

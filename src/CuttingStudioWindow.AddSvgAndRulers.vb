@@ -43,7 +43,7 @@ Partial Public Class CuttingStudioWindow
                 ' This halving matches the 0.5 pixels-per-mm factor the rulers use, so canvas
                 ' units are half a millimetre. For example, 100 source units at UnitScaleMm 1
                 ' become 50 canvas units, which the ruler reads as 100 mm.
-                scaleGroup.Children.Add(New ScaleTransform(0.5, 0.5))
+                scaleGroup.Children.Add(New ScaleTransform(PixelsPerMm, PixelsPerMm))
                 geometry.Transform = scaleGroup
                 ' The bounds are measured with the same 0.7 pen as the path, so the stroke is
                 ' included. Geometry bounds are the fallback, and parts that are empty under both

@@ -337,8 +337,8 @@ Partial Public Class CuttingStudioWindow
             ' Canvas units run at half a millimetre each, matching the 0.5 scale applied to every
             ' part, plus the margin on both sides. Example: a 210 mm wide page gives 105 + 40 =
             ' 145, which is raised to the 500 floor; a 1200 mm page gives 600 + 40 = 640.
-            designCanvas.Width = Math.Max(500.0, (importedDocumentWidthMm * 0.5) + (marginMm * 2.0))
-            designCanvas.Height = Math.Max(350.0, (importedDocumentHeightMm * 0.5) + (marginMm * 2.0))
+            designCanvas.Width = Math.Max(500.0, (importedDocumentWidthMm * PixelsPerMm) + (marginMm * 2.0))
+            designCanvas.Height = Math.Max(350.0, (importedDocumentHeightMm * PixelsPerMm) + (marginMm * 2.0))
 
             For Each part In doc.Parts
                 ' Working on a modifiable clone leaves the loaded part geometry unchanged.
@@ -347,7 +347,7 @@ Partial Public Class CuttingStudioWindow
                 t.Children.Add(New ScaleTransform(part.UnitScaleMm, part.UnitScaleMm))
                 ' This halving must stay in step with the 0.5 factor used to size the canvas, or
                 ' parts would no longer fit the page area.
-                t.Children.Add(New ScaleTransform(0.5, 0.5))
+                t.Children.Add(New ScaleTransform(PixelsPerMm, PixelsPerMm))
                 g.Transform = t
                 ' Bounds are taken with the same 0.7 pen the path is stroked with, so they include
                 ' the stroke's outer half. Shifting by them puts the stroke edge, not just the

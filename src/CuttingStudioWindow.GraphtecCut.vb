@@ -17,12 +17,12 @@ Partial Public Class CuttingStudioWindow
         '  No CutMaster3 is launched.
         ' ============================================================
 
-        If Not graphtecProfilePrepared OrElse Math.Abs((designCanvas.Height / 0.5) - GraphtecCe6000MaxCutWidthMm) > MinViewZoom Then
+        If Not graphtecProfilePrepared OrElse Math.Abs((designCanvas.Height / PixelsPerMm) - GraphtecCe6000MaxCutWidthMm) > MinViewZoom Then
             ' Compatibility branch from the CUT-button flow. Pressing CUT
             ' should always prepare the CE6000-120 profile and stop before
             ' sending vectors. This keeps the UI aligned with the machine
             ' limits instead of sending directly from the first CUT press.
-            Dim graphtecPhysicalWidthMm As Double = Math.Max(1.0, designCanvas.Width / 0.5)
+            Dim graphtecPhysicalWidthMm As Double = Math.Max(1.0, designCanvas.Width / PixelsPerMm)
             SetPhysicalCutArea(graphtecPhysicalWidthMm, GraphtecCe6000MaxCutWidthMm)
 
             ' Setting this flag lets the next press skip preparation, as long as the canvas height
@@ -42,7 +42,7 @@ Partial Public Class CuttingStudioWindow
 
         ' The width is read again at send time, so a canvas changed between presses is used. At
         ' 0.5 px per mm, 600 px gives 1200 mm. The floor of 1 mm guards against a zero width.
-        Dim cePhysicalWidthMm As Double = Math.Max(1.0, designCanvas.Width / 0.5)
+        Dim cePhysicalWidthMm As Double = Math.Max(1.0, designCanvas.Width / PixelsPerMm)
         Dim graphtecResult As CutPathBuildResult = BuildMachineCutPaths(cePhysicalWidthMm, GraphtecCe6000MaxCutWidthMm)
 
         ' Stopping here also keeps the Max and Min calls below from running on an empty point

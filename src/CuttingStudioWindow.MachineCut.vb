@@ -21,7 +21,7 @@ Partial Public Class CuttingStudioWindow
         ' Dividing by 0.5 doubles each value. For example, with minX 40, X 100 gives 120 +
         ' CutOriginXmm. With mirrorX and maxX 240, X 100 gives 280 + CutOriginXmm. Only X is
         ' offset by minX and mirrored; Y is scaled and offset by the origin alone.
-        Return paths.Select(Function(path) path.Select(Function(p) New Point(If(mirrorX, (maxX - p.X) / 0.5 + CutOriginXmm, (p.X - minX) / 0.5 + CutOriginXmm), p.Y / 0.5 + CutOriginYmm)).ToList()).ToList()
+        Return paths.Select(Function(path) path.Select(Function(p) New Point(If(mirrorX, (maxX - p.X) / PixelsPerMm + CutOriginXmm, (p.X - minX) / PixelsPerMm + CutOriginXmm), p.Y / PixelsPerMm + CutOriginYmm)).ToList()).ToList()
     End Function
 
     ''' <summary>
@@ -136,7 +136,7 @@ Partial Public Class CuttingStudioWindow
     Private Async Function CutCameo4Async() As Task
         ' The first CUT press only sizes the canvas to the Cameo area and returns. The job is sent
         ' on a later press, once the canvas already matches 600 x 300 mm within MinViewZoom.
-        If Not cameoProfilePrepared OrElse Math.Abs(designCanvas.Width / 0.5 - CameoMaxLengthMm) > MinViewZoom OrElse Math.Abs(designCanvas.Height / 0.5 - CameoMaxWidthMm) > MinViewZoom Then
+        If Not cameoProfilePrepared OrElse Math.Abs(designCanvas.Width / PixelsPerMm - CameoMaxLengthMm) > MinViewZoom OrElse Math.Abs(designCanvas.Height / PixelsPerMm - CameoMaxWidthMm) > MinViewZoom Then
             SetPhysicalCutArea(CameoMaxLengthMm, CameoMaxWidthMm)
             cameoProfilePrepared = True
             ShowStatus("Cameo 4 ready | Cut Area 600 x 300 mm | check layout/settings, then press CUT again")

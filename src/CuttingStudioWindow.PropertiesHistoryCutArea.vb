@@ -122,24 +122,24 @@ Partial Public Class CuttingStudioWindow
         If Double.TryParse(xBox.Text, NumberStyles.Float, CultureInfo.InvariantCulture, x) Then
             ' Display values are converted to mm and then halved into canvas units. For example,
             ' 40 mm becomes Left 20.
-            Canvas.SetLeft(selectedItem, DisplayToMm(x) * 0.5)
+            Canvas.SetLeft(selectedItem, DisplayToMm(x) * PixelsPerMm)
         End If
 
         Dim y As Double
         If Double.TryParse(yBox.Text, NumberStyles.Float, CultureInfo.InvariantCulture, y) Then
-            Canvas.SetTop(selectedItem, DisplayToMm(y) * 0.5)
+            Canvas.SetTop(selectedItem, DisplayToMm(y) * PixelsPerMm)
         End If
 
         Dim w As Double
         ' Lines and polylines get their size from their points, so width and height are not
         ' applied to them.
         If Double.TryParse(widthBox.Text, NumberStyles.Float, CultureInfo.InvariantCulture, w) AndAlso w > 0 AndAlso TypeOf selectedItem IsNot System.Windows.Shapes.Line AndAlso TypeOf selectedItem IsNot System.Windows.Shapes.Polyline Then
-            selectedItem.Width = DisplayToMm(w) * 0.5
+            selectedItem.Width = DisplayToMm(w) * PixelsPerMm
         End If
 
         Dim h As Double
         If Double.TryParse(heightBox.Text, NumberStyles.Float, CultureInfo.InvariantCulture, h) AndAlso h > 0 AndAlso TypeOf selectedItem IsNot System.Windows.Shapes.Line AndAlso TypeOf selectedItem IsNot System.Windows.Shapes.Polyline Then
-            selectedItem.Height = DisplayToMm(h) * 0.5
+            selectedItem.Height = DisplayToMm(h) * PixelsPerMm
         End If
 
         Dim r As Double
@@ -158,16 +158,16 @@ Partial Public Class CuttingStudioWindow
         End If
 
         ' Reverses the 0.5 scale: a canvas Left of 20 shows as 40 mm before unit conversion.
-        Dim logicalLeft = SafeCanvasLeft(selectedItem) / 0.5
-        Dim logicalTop = SafeCanvasTop(selectedItem) / 0.5
+        Dim logicalLeft = SafeCanvasLeft(selectedItem) / PixelsPerMm
+        Dim logicalTop = SafeCanvasTop(selectedItem) / PixelsPerMm
         xBox.Text = FormatDisplayValue(MmToDisplay(logicalLeft))
         yBox.Text = FormatDisplayValue(MmToDisplay(logicalTop))
         Dim itemBounds = GetItemBounds(selectedItem)
         Dim logicalWidth As Double = 0
         Dim logicalHeight As Double = 0
         If Not itemBounds.IsEmpty Then
-            logicalWidth = itemBounds.Width / 0.5
-            logicalHeight = itemBounds.Height / 0.5
+            logicalWidth = itemBounds.Width / PixelsPerMm
+            logicalHeight = itemBounds.Height / PixelsPerMm
         End If
         widthBox.Text = FormatDisplayValue(MmToDisplay(Math.Max(0, logicalWidth)))
         heightBox.Text = FormatDisplayValue(MmToDisplay(Math.Max(0, logicalHeight)))
@@ -511,8 +511,8 @@ Partial Public Class CuttingStudioWindow
         ' mm gives a 300 × 150 canvas.
         importedDocumentWidthMm = Math.Max(1, lengthMm)
         importedDocumentHeightMm = Math.Max(1, widthMm)
-        designCanvas.Width = Math.Max(1, lengthMm * 0.5)
-        designCanvas.Height = Math.Max(1, widthMm * 0.5)
+        designCanvas.Width = Math.Max(1, lengthMm * PixelsPerMm)
+        designCanvas.Height = Math.Max(1, widthMm * PixelsPerMm)
         ' The boundary size follows the canvas, so it is rebuilt only if it is already showing.
         If machineBoundaryActivated Then
             ShowMachineCutAreaBoundary()
@@ -530,7 +530,7 @@ Partial Public Class CuttingStudioWindow
         Dim result As New CutPathBuildResult()
         ' The page polygon is built in canvas units (mm × 0.5) to match the transformed shape
         ' points.
-        Dim pagePolygon = MachineCutArea.BuildCutAreaRectPolygon(pageLengthMm * 0.5, pageWidthMm * 0.5)
+        Dim pagePolygon = MachineCutArea.BuildCutAreaRectPolygon(pageLengthMm * PixelsPerMm, pageWidthMm * PixelsPerMm)
 
         designCanvas.UpdateLayout()
 

@@ -363,7 +363,7 @@ Partial Public Class MainWindow
         sourcePathByIndex.Clear()
         If currentSvg Is Nothing Then Return
 
-        Dim scale As Double = 0.22
+        Dim scale As Double = PreviewPxPerMm
         Dim padding As Double = 18
 
         ' A 300-unit minimum keeps small drawings usable. A 1000 mm wide document gives 256, so

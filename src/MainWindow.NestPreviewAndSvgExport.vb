@@ -96,7 +96,7 @@ Partial Public Class MainWindow
         ' starts 300 * 0.22 = 66 px below the top margin.
         Dim optOffset = If(plan.OptionalCount > 0, -plan.OptionalHeightMm, 0.0)
         Dim totalH = plan.WidthMm - optOffset
-        Dim px = 0.22
+        Dim px = NestPreviewPxPerMm
         Dim ox = 25.0
         Dim oy = 25.0
 

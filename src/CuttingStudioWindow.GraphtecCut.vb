@@ -85,8 +85,6 @@ Partial Public Class CuttingStudioWindow
             "Graphtec CE6000-120",
             System.Windows.MessageBoxButton.OK,
             System.Windows.MessageBoxImage.Information)
-        Exit Function
-
     End Function
 
 End Class

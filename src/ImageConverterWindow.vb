@@ -52,7 +52,7 @@ Public Class ImageConverterWindow
     End Sub
 
     Private Function MakeButton(label As String, color As Color) As Button
-        Dim b As New Button() With {
+        Return New Button() With {
             .Content = label,
             .Height = 40,
             .Padding = New Thickness(18, 0, 18, 0),
@@ -63,7 +63,6 @@ Public Class ImageConverterWindow
             .BorderThickness = New Thickness(0),
             .Cursor = Cursors.Hand
         }
-        Return b
     End Function
 
     Private Function Card(titleText As String) As Border

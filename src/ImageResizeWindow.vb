@@ -788,8 +788,7 @@ Public Class ImageResizeWindow
                         ' then photo.png gives photo.webp and photo_2.webp, where the suffix is
                         ' the 1-based position. A same-named file left from an earlier run is
                         ' overwritten.
-                        Dim alreadyConvertedSameName = writtenOutputs.Contains(outPath)
-                        If alreadyConvertedSameName Then
+                        If writtenOutputs.Contains(outPath) Then
                             outPath = Path.Combine(currentOutputFolder, Path.GetFileNameWithoutExtension(sourceFile) & "_" & (i + 1).ToString() & ".webp")
                         End If
                     End If

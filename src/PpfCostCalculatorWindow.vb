@@ -126,8 +126,7 @@ Public Class PpfCostCalculatorWindow
         Dim previewBorder As New Border With {.Background = Brushes.White, .BorderBrush = New SolidColorBrush(Color.FromRgb(125, 137, 147)), .BorderThickness = New Thickness(1), .CornerRadius = New CornerRadius(3), .Margin = New Thickness(0, 0, 0, 10)}
         Grid.SetRow(previewBorder, 1)
         leftGrid.Children.Add(previewBorder)
-        Dim lp As New Canvas() With {.Background = New SolidColorBrush(Color.FromRgb(248, 250, 252)), .ClipToBounds = True}
-        previewCanvas = lp
+        previewCanvas = New Canvas() With {.Background = New SolidColorBrush(Color.FromRgb(248, 250, 252)), .ClipToBounds = True}
         previewBorder.Child = previewCanvas
         DrawPreviewGrid()
         Dim previewButtons As New StackPanel With {.Orientation = Orientation.Horizontal}
@@ -397,8 +396,7 @@ Public Class PpfCostCalculatorWindow
     End Function
 
     Private Function MakeActionButton(text As String, brush As Brush, buttonWidth As Double) As Button
-        Dim b As New Button With {.Content = text, .Width = buttonWidth, .Height = 42, .Background = brush, .Foreground = white, .BorderBrush = cyan, .BorderThickness = New Thickness(1), .FontWeight = FontWeights.Bold, .Cursor = Cursors.Hand}
-        Return b
+        Return New Button With {.Content = text, .Width = buttonWidth, .Height = 42, .Background = brush, .Foreground = white, .BorderBrush = cyan, .BorderThickness = New Thickness(1), .FontWeight = FontWeights.Bold, .Cursor = Cursors.Hand}
     End Function
 
     Private Sub DrawPreviewGrid()
@@ -509,17 +507,16 @@ Public Class PpfCostCalculatorWindow
             group.Children.Add(New TranslateTransform(offsetX - minXMm * scale, offsetY - minYMm * scale))
             partGeometry.Transform = group
 
-            Dim newPath As New Path() With {.Data = partGeometry}
-            newPath.Stroke = New SolidColorBrush(Color.FromRgb(55, 66, 76))
-            newPath.StrokeThickness = 1.15
-            newPath.Fill = New SolidColorBrush(Color.FromArgb(22, 60, 72, 82))
-            newPath.SnapsToDevicePixels = True
-            newPath.IsHitTestVisible = True
-            newPath.Cursor = Cursors.SizeAll
+            Dim previewPath As New Path() With {.Data = partGeometry}
+            previewPath.Stroke = New SolidColorBrush(Color.FromRgb(55, 66, 76))
+            previewPath.StrokeThickness = 1.15
+            previewPath.Fill = New SolidColorBrush(Color.FromArgb(22, 60, 72, 82))
+            previewPath.SnapsToDevicePixels = True
+            previewPath.IsHitTestVisible = True
+            previewPath.Cursor = Cursors.SizeAll
             ' GetPreviewSvgPaths tells parts from grid lines and the boundary by this tag, so both
             ' strings must stay equal.
-            newPath.Tag = "PPF_COST_SVG_PREVIEW"
-            Dim previewPath As Path = newPath
+            previewPath.Tag = "PPF_COST_SVG_PREVIEW"
 
             ' Placement lives in the geometry transform. Left and Top hold only the user's drag
             ' offset, which GetPreviewLayoutBounds adds back.

@@ -151,7 +151,7 @@ Public Class VectorConverterWindow
         target = fmt
 
         For Each entry In formatButtons
-            entry.Value.BorderBrush = If(entry.Key = fmt, CType(accent, Brush), New SolidColorBrush(Color.FromRgb(28, 72, 104)))
+            entry.Value.BorderBrush = If(entry.Key = fmt, accent, New SolidColorBrush(Color.FromRgb(28, 72, 104)))
             entry.Value.BorderThickness = New Thickness(If(entry.Key = fmt, 2, 1))
             entry.Value.Background = New SolidColorBrush(If(entry.Key = fmt, Color.FromRgb(10, 65, 105), Color.FromRgb(13, 44, 68)))
         Next
@@ -309,8 +309,7 @@ Public Class VectorConverterWindow
         ' quoting. Inkscape picks the export type from the extension of the export file name.
         startInfo.ArgumentList.Add(source) : startInfo.ArgumentList.Add("--export-filename=" & outputFile)
         Try
-            Dim inkscape As New Process() With {.StartInfo = startInfo}
-            Using process As Process = inkscape
+            Using process As New Process() With {.StartInfo = startInfo}
                 ' Both pipes are drained asynchronously before waiting. If the child filled an
                 ' unread stdout or stderr buffer, it would block, and WaitForExit would then run
                 ' into the timeout.

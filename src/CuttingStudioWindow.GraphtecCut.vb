@@ -13,7 +13,7 @@ Partial Public Class CuttingStudioWindow
     Private Async Function CutGraphtecAsync() As Task
         ' ============================================================
         '  Graphtec CE6000-120
-        '  Direct WinUSB / libusb HP-GL path
+        '  Direct HP-GL over the Windows USB printer interface
         '  No CutMaster3 is launched.
         ' ============================================================
 

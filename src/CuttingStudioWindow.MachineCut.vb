@@ -96,7 +96,7 @@ Partial Public Class CuttingStudioWindow
         Public Property StdErr As String = ""
     End Class
 
-#Region "Method 21 - Cameo 4 Bluetooth Cutter Bridge"
+#Region "Cameo 4 Bluetooth Cutter Bridge"
 
     Private Class MimakiMediaSize
         Public Property LengthMm As Double

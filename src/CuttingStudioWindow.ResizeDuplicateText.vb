@@ -13,8 +13,6 @@ Imports System.Windows.Markup
 Partial Public Class CuttingStudioWindow
     Inherits Window
 
-    ' Text editor toolbar
-
     ' Resize handles for text and basic shapes
     Private textResizeTarget As FrameworkElement
     Private textResizeStartMouse As Point

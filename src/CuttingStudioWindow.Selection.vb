@@ -13,10 +13,6 @@ Imports System.Text.RegularExpressions
 Partial Public Class CuttingStudioWindow
     Inherits Window
 
-#Region "Fields"
-
-#End Region
-
 #Region "Selection"
 
     Private Sub ItemMouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)

@@ -425,9 +425,8 @@ Partial Public Class MainWindow
         ' Invariant culture keeps a decimal point in SVG numbers whatever the system locale is.
         doc.SetAttributeValue("width", currentPlan.UsedLengthMm.ToString("0.###", CultureInfo.InvariantCulture) & "mm")
 
-        ' Geometria riferita all'SVG originale (già in mm nel caso DXF convertito).
-        ' Se l'export include anche la parte optional, facciamo entrare tutto il grafico
-        ' nel rettangolo SVG sopra la linea rossa.
+        ' Geometry refers to the original SVG. When the export includes the optional parts, the
+        ' SVG rectangle also takes in the optional strip above the roll, so every part fits.
         Dim optionalHeight = If(includeOptional AndAlso currentPlan.OptionalCount > 0, -currentPlan.OptionalHeightMm, 0.0)
         Dim cutWidth = If(includeOptional, currentPlan.WidthMm - optionalHeight, currentPlan.WidthMm)
 
@@ -439,7 +438,7 @@ Partial Public Class MainWindow
         doc.SetAttributeValue("viewBox", $"0 {optionalHeight.ToString("0.###", CultureInfo.InvariantCulture)} {currentPlan.UsedLengthMm.ToString("0.###", CultureInfo.InvariantCulture)} {cutWidth.ToString("0.###", CultureInfo.InvariantCulture)}")
         doc.SetAttributeValue("version", "1.1")
 
-        ' Copia solo il blocco defs originale, compresi clipPath/pattern/gradienti se presenti.
+        ' Only the original defs block is copied, with any clip paths, patterns or gradients.
         Dim defs = currentSvg.Root.Elements().FirstOrDefault(Function(x) x.Name.LocalName.Equals("defs", StringComparison.OrdinalIgnoreCase))
         ' Copied so that clip paths, patterns or gradients referenced by the parts still resolve
         ' in the new file.
@@ -459,8 +458,8 @@ Partial Public Class MainWindow
                 ' First throws if a placement refers to no part. The exception reaches the "Export
                 ' failed" message in ExportSvg, whereas the preview silently skips such parts.
                 Dim part = currentSvg.Parts.First(Function(p) p.Index = placement.SourceIndex)
-                ' Copia dell'elemento vettoriale originale.
-                ' Applichiamo scala, rotazione e traslazione completa della part.
+                ' A copy of the original vector element, given the part's full scale, rotation and
+                ' translation below.
                 Dim geomElement As New XElement(part.Element)
                 ' Any transform on the source element is dropped, because the matrix below already
                 ' contains the complete scale, rotation and position.

@@ -132,9 +132,9 @@ Partial Public Class CuttingStudioWindow
             Return
         End If
 
-        Dim items = selectedItems.ToList()
+        Dim alignedItems = selectedItems.ToList()
         Dim bounds As New Dictionary(Of FrameworkElement, Rect)()
-        For Each item In items
+        For Each item In alignedItems
             Dim itemBounds = GetItemBounds(item)
             If Not itemBounds.IsEmpty Then bounds(item) = itemBounds
         Next
@@ -143,12 +143,12 @@ Partial Public Class CuttingStudioWindow
         ' bounds.
         If bounds.Count < 2 Then Return
 
-        Dim startLayout = items.ToDictionary(Function(x) x, Function(x) New Point(SafeCanvasLeft(x), SafeCanvasTop(x)))
+        Dim startLayout = alignedItems.ToDictionary(Function(x) x, Function(x) New Point(SafeCanvasLeft(x), SafeCanvasTop(x)))
         Dim minY = bounds.Values.Min(Function(x) x.Top)
         Dim maxY = bounds.Values.Max(Function(x) x.Bottom)
         Dim centerY = (minY + maxY) / 2.0
 
-        For Each item In items
+        For Each item In alignedItems
             If bounds.ContainsKey(item) Then
                 Dim itemBounds = bounds(item)
                 Dim delta = 0.0
@@ -173,22 +173,22 @@ Partial Public Class CuttingStudioWindow
         designCanvas.UpdateLayout()
         UpdateProperties()
         UpdateTextResizeVisuals()
-        Dim endLayout = items.ToDictionary(Function(x) x, Function(x) New Point(SafeCanvasLeft(x), SafeCanvasTop(x)))
+        Dim endLayout = alignedItems.ToDictionary(Function(x) x, Function(x) New Point(SafeCanvasLeft(x), SafeCanvasTop(x)))
 
         ' Align changes only canvas positions, so undo and redo restore positions and leave the
         ' transforms alone.
         PushDirectAction("Align " & mode,
                           Sub()
-                              For Each x In items
+                              For Each x In alignedItems
                                   SetSafeCanvasLeftTop(x, startLayout(x).X, startLayout(x).Y)
                               Next
                           End Sub,
                           Sub()
-                              For Each x In items
+                              For Each x In alignedItems
                                   SetSafeCanvasLeftTop(x, endLayout(x).X, endLayout(x).Y)
                               Next
                           End Sub)
-        ShowStatus(String.Format("{0} object(s) aligned {1} | Ctrl+Z to undo", items.Count, mode.ToUpperInvariant()))
+        ShowStatus(String.Format("{0} object(s) aligned {1} | Ctrl+Z to undo", alignedItems.Count, mode.ToUpperInvariant()))
     End Sub
 
     Private Sub ItemMouseDown(sender As Object, e As MouseButtonEventArgs)

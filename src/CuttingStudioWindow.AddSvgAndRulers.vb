@@ -234,10 +234,10 @@ Partial Public Class CuttingStudioWindow
     End Sub
 
     Private Function GetRulerMajorStepMm() As Double
-        Dim pixelsPerMm = 0.5 * Math.Max(currentViewZoom, 0.0001)
+        Dim screenPixelsPerMm = PixelsPerMm * Math.Max(currentViewZoom, 0.0001)
         ' This aims for about 85 screen pixels between major ticks. At zoom 1 in mm, 85 / 0.5
         ' gives 170, so the 200 mm step is chosen and the ticks land 100 px apart.
-        Dim desiredDisplayStep = 85.0 / pixelsPerMm / UnitMmPerDisplay()
+        Dim desiredDisplayStep = 85.0 / screenPixelsPerMm / UnitMmPerDisplay()
         Dim niceDisplaySteps = New Double() {0.001, 0.002, 0.005, 0.01, 0.02, 0.05, 0.1, 0.2, 0.5, 1, 2, 5, 10, 20, 50, 100, 200, 500, 1000, 2000, 5000, 10000}
         For Each [step] In niceDisplaySteps
             If [step] >= desiredDisplayStep Then Return [step] * UnitMmPerDisplay()
@@ -258,20 +258,20 @@ Partial Public Class CuttingStudioWindow
         Dim labelBrush = New SolidColorBrush(Color.FromRgb(57, 78, 94))
         Dim majorBrush = New SolidColorBrush(Color.FromRgb(118, 137, 151))
         Dim minorBrush = New SolidColorBrush(Color.FromRgb(205, 216, 226))
-        Dim pixelsPerMm = 0.5 * Math.Max(currentViewZoom, 0.0001)
+        Dim screenPixelsPerMm = PixelsPerMm * Math.Max(currentViewZoom, 0.0001)
         Dim majorStepMm = GetRulerMajorStepMm()
         Dim minorStepMm = majorStepMm / 5.0
 
         topRulerCanvas.Children.Add(New Line With {.X1 = 0, .Y1 = 29, .X2 = topRulerCanvas.ActualWidth, .Y2 = 29, .Stroke = minorBrush, .StrokeThickness = 1, .IsHitTestVisible = False})
         leftRulerCanvas.Children.Add(New Line With {.X1 = 43, .Y1 = 0, .X2 = 43, .Y2 = leftRulerCanvas.ActualHeight, .Stroke = minorBrush, .StrokeThickness = 1, .IsHitTestVisible = False})
 
-        Dim horizontalStartMm = canvasScroll.HorizontalOffset / pixelsPerMm
-        Dim horizontalEndMm = (canvasScroll.HorizontalOffset + topRulerCanvas.ActualWidth) / pixelsPerMm
+        Dim horizontalStartMm = canvasScroll.HorizontalOffset / screenPixelsPerMm
+        Dim horizontalEndMm = (canvasScroll.HorizontalOffset + topRulerCanvas.ActualWidth) / screenPixelsPerMm
         ' The loop starts on the minor multiple at or before the visible start. It runs one step
         ' past the end, so partly visible ticks at both edges are drawn.
         Dim mm = Math.Floor(horizontalStartMm / minorStepMm) * minorStepMm
         While mm <= horizontalEndMm + minorStepMm
-            Dim x = mm * pixelsPerMm - canvasScroll.HorizontalOffset
+            Dim x = mm * screenPixelsPerMm - canvasScroll.HorizontalOffset
             ' mm is built by repeated addition and drifts slightly, so major ticks are matched
             ' with a tolerance rather than by equality.
             Dim isMajor = Math.Abs(mm / majorStepMm - Math.Round(mm / majorStepMm)) < 0.0001
@@ -287,11 +287,11 @@ Partial Public Class CuttingStudioWindow
             mm += minorStepMm
         End While
 
-        Dim verticalStartMm = canvasScroll.VerticalOffset / pixelsPerMm
-        Dim verticalEndMm = (canvasScroll.VerticalOffset + leftRulerCanvas.ActualHeight) / pixelsPerMm
+        Dim verticalStartMm = canvasScroll.VerticalOffset / screenPixelsPerMm
+        Dim verticalEndMm = (canvasScroll.VerticalOffset + leftRulerCanvas.ActualHeight) / screenPixelsPerMm
         mm = Math.Floor(verticalStartMm / minorStepMm) * minorStepMm
         While mm <= verticalEndMm + minorStepMm
-            Dim y = mm * pixelsPerMm - canvasScroll.VerticalOffset
+            Dim y = mm * screenPixelsPerMm - canvasScroll.VerticalOffset
             Dim isMajor = Math.Abs(mm / majorStepMm - Math.Round(mm / majorStepMm)) < 0.0001
             Dim len = If(isMajor, 11, 6)
             leftRulerCanvas.Children.Add(New Line With {.X1 = 44 - len, .Y1 = y, .X2 = 43, .Y2 = y, .Stroke = majorBrush, .StrokeThickness = 1, .IsHitTestVisible = False})

@@ -131,16 +131,16 @@ Partial Public Class MainWindow
             AddHandler zoomReset.Click, Sub(sender, e) SetNestZoom(1.0, Nothing)
         End If
 
-        Dim panel As New StackPanel With {
+        Dim zoomBar As New StackPanel With {
             .Orientation = Orientation.Horizontal,
             .HorizontalAlignment = HorizontalAlignment.Right,
             .Margin = New Thickness(0, 8, 2, 0)
         }
-        panel.Children.Add(zoomOut)
-        panel.Children.Add(zoomText)
-        panel.Children.Add(zoomIn)
-        panel.Children.Add(zoomReset)
-        Return panel
+        zoomBar.Children.Add(zoomOut)
+        zoomBar.Children.Add(zoomText)
+        zoomBar.Children.Add(zoomIn)
+        zoomBar.Children.Add(zoomReset)
+        Return zoomBar
     End Function
 
     Private Sub StyleZoomButton(button As Button)

@@ -538,8 +538,9 @@ Public Class ImageResizeWindow
         Using original As SixLabors.ImageSharp.Image = SixLabors.ImageSharp.Image.Load(filePath)
             ' AutoOrient must run before the width and height are read and before encoding.
             ' EncodeWebp clears the EXIF and XMP profiles, so any orientation tag is dropped from
-            ' the output, and pixels that were not rotated here would show sideways. It also means a rotated
-            ' portrait yields swapped dimensions, for example 4000x3000 stored becomes 3000x4000.
+            ' the output, and pixels that were not rotated here would show sideways. It also means
+            ' a rotated portrait yields swapped dimensions, for example 4000x3000 stored becomes
+            ' 3000x4000.
             original.Mutate(Sub(x) x.AutoOrient())
 
             Dim originalWidth As Integer = original.Width
